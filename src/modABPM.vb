@@ -52,7 +52,9 @@ Module modABPM
 
 #Region "-------------- メソッド/関数定義 --------------"
 
-    Public Declare Function timeGetTime Lib "winmm.dll" () As Long
+    Public Function timeGetTime() As Long
+        Return Environment.TickCount
+    End Function
 
     ''' <summary>
     ''' ログファイルを出力する関数
