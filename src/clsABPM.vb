@@ -109,6 +109,12 @@ Public Class clsABPM
 
     Protected Overloads Overrides Sub Dispose(ByVal disposing As Boolean)
         If disposing Then
+            ' The drivers and the FT handle are released with the component.
+            Call StopWaitLoop(True)
+            If _FT_Handle <> 0 Then
+                Call FT_Close(_FT_Handle)
+                _FT_Handle = 0
+            End If
             If Not (components Is Nothing) Then
                 GC.SuppressFinalize(Me)
                 components.Dispose()
@@ -161,9 +167,8 @@ Public Class clsABPM
                 Catch ex
                 End Try
         End Select
-        ' Without bMode, StopWaitLoop disposes the driver but keeps bConnected and sConnected. A
-        ' later wait loop then skips probing while every command returns False.
-        Call StopWaitLoop()
+        ' bMode True forgets the model as well, so a later wait loop probes the device again.
+        Call StopWaitLoop(True)
     End Sub
 
 
@@ -295,16 +300,18 @@ Public Class clsABPM
                     If FT_Status <> 0 Then
                         Call WriteLogFile("Err CheckConnectUSB:FT_GetDeviceInfo:" & Format(FT_Status))
                         Call FT_Close(_FT_Handle)
+                        _FT_Handle = 0
                         Return False
                     End If
                     sTmp = GetFtType(FT_Type)
                     sVidPid = ChgVidPid(FT_LocId)
-                    ' The comparison uses upper case, so ChgVidPid may return either case. The
-                    ' first device that does not match ends this tick, so later devices are not
-                    ' tried.
+                    ' The comparison uses upper case, so ChgVidPid may return either case. A
+                    ' device that does not match is closed and the next one is tried.
                     If sVidPid.ToUpper <> "0DBC0003" Then
                         RaiseEvent ConnectedUSB(False, "Other device")
-                        Return False
+                        Call FT_Close(_FT_Handle)
+                        _FT_Handle = 0
+                        Continue For
                     Else
                         sErr = ""
                         If InitDevice(sErr) = False Then
@@ -1108,7 +1115,7 @@ Public Class clsABPM
                         sErr = "Err GetMachTime:Lenght of Recieved Message is incomplete"
                         Call WriteLogFile(sErr)
                     Else
-                        If (Rxbuf(6) <> 2) Or (Rxbuf(7) <> &H44) Or ((CShort(Rxbuf(13) <> &H41) <> Rxbuf(14)) = &H30) Then
+                        If (Rxbuf(6) <> 2) Or (Rxbuf(7) <> &H44) Or (Rxbuf(13) <> &H41) Or (Rxbuf(14) <> &H30) Then
                             sErr = "Err GetMachTime:Message is not right"
                             Call WriteLogFile(sErr)
                         Else
@@ -1172,10 +1179,9 @@ Public Class clsABPM
                                             dtMachTime = DateTime.ParseExact(sDD & "-" & sMM & "-" & sYY & " " & sHH & ":" & sNN & ":00", "dd-MM-yyyy HH:mm:00", culMach, System.Globalization.DateTimeStyles.NoCurrentDateDefault)
                                         Case "zh"
                                             dtMachTime = DateTime.ParseExact(sYY & "/" & sMM & "/" & sDD & " " & sHH & ":" & sNN & ":00", "yyyy/MM/dd HH:mm:00", culMach, System.Globalization.DateTimeStyles.NoCurrentDateDefault)
-                                        ' For "ru", or any language not listed, nothing is parsed.
-                                        ' dtMachTime keeps the caller's value, yet bRet still
-                                        ' becomes True.
-                                        Case "ru"
+                                        ' "ru", and any language not listed, is parsed day first.
+                                        Case Else
+                                            dtMachTime = DateTime.ParseExact(sDD & "-" & sMM & "-" & sYY & " " & sHH & ":" & sNN & ":00", "dd-MM-yyyy HH:mm:00", culMach, System.Globalization.DateTimeStyles.NoCurrentDateDefault)
                                     End Select
                                 Catch ex
                                     ' A value that ParseExact rejects, such as month 13, is

@@ -209,7 +209,7 @@ Public Class clsTM2431
                 Exit Do
             End If
 
-            If RcvData(6) <> &H2 Or RcvData(7) <> &H44 Or (Not ((Not (RcvData(13) = &H41)) = RcvData(14))) = &H30 Then
+            If RcvData(6) <> &H2 Or RcvData(7) <> &H44 Or RcvData(13) <> &H41 Or RcvData(14) <> &H30 Then
                 'メッセージ内容異常
                 sErr = "Err GetMachTime:Message is not right"
                 WriteLogFile(sErr)
@@ -278,8 +278,8 @@ Public Class clsTM2431
                             dtMachTime = System.DateTime.ParseExact(nDay & "-" & nMonth & "-" & nYear & " " & nHour & ":" & nMin & ":00", "dd-MM-yyyy HH:mm:00", ci, DateTimeStyles.NoCurrentDateDefault)
                         Case "zh"
                             dtMachTime = System.DateTime.ParseExact(nYear & "-" & nMonth & "-" & nDay & " " & nHour & ":" & nMin & ":00", "yyyy-MM-dd HH:mm:00", ci, DateTimeStyles.NoCurrentDateDefault)
-                        Case "ru"
                         Case Else
+                            dtMachTime = System.DateTime.ParseExact(nDay & "-" & nMonth & "-" & nYear & " " & nHour & ":" & nMin & ":00", "dd-MM-yyyy HH:mm:00", ci, DateTimeStyles.NoCurrentDateDefault)
                     End Select
                 Catch ex As Exception
                     dtMachTime = GetDefaultDate(sLang, sArea, ci)

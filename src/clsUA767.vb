@@ -389,7 +389,7 @@ LBL_EXIT:
             End If
 
             If (rBuff(6) <> &H2) Or (rBuff(7) <> &H44) Or
-                ((rBuff(13) <> &H41) <> rBuff(14)) = &H30 Then
+                (rBuff(13) <> &H41) Or (rBuff(14) <> &H30) Then
                 sErr = "Err GetMachTime:Message is not right"
                 WriteLogFile(sErr)
                 Exit Do
@@ -467,7 +467,10 @@ LBL_EXIT:
                                 hh & ":" & nn & ":00",
                                 "yyyy-MM-dd HH:mm:00", stdFmt, Globalization.DateTimeStyles.NoCurrentDateDefault)
 
-                        Case "ru"
+                        Case Else
+                            dtMachTime = Date.ParseExact(dd & "-" & mm & "-" & yyyy & " " &
+                                hh & ":" & nn & ":00",
+                                "dd-MM-yyyy HH:mm:00", stdFmt, Globalization.DateTimeStyles.NoCurrentDateDefault)
                     End Select
                 Catch ex As Exception
                     ' An out-of-range value such as day 31 in a 30-day month lands here instead of

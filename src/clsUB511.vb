@@ -341,7 +341,7 @@ Public Class clsUB511
             End If
 
             If (tmpMsg(6) <> &H2) Or (tmpMsg(7) <> &H44) Or _
-               (tmpMsg(13) <> &H41 <> tmpMsg(14) = &H30) Then
+               (tmpMsg(13) <> &H41) Or (tmpMsg(14) <> &H30) Then
                 sErr = "Err GetMachTime:Message is not right"
                 WriteLogFile(sErr)
                 Exit Do
@@ -392,8 +392,8 @@ Public Class clsUB511
 
                 Try
                     ' The separators and field order built here must match the format string given
-                    ' to ParseExact in each case. Seconds are a literal ":00". For "ru" or any
-                    ' language not listed, dtMachTime is left as the caller passed it.
+                    ' to ParseExact in each case. Seconds are a literal ":00". "ru", and any
+                    ' language not listed, is parsed day first.
                     Select Case sLang
 
                         Case "ja"
@@ -450,7 +450,15 @@ Public Class clsUB511
                                                            oCI, _
                                                            DateTimeStyles.NoCurrentDateDefault)
 
-                        Case "ru"
+                        Case Else
+                            dtMachTime = DateTime.ParseExact(sDay & "-" & _
+                                                            sMonth & "-" & _
+                                                            sYear & " " & _
+                                                            sHour & ":" & _
+                                                            sMin & ":00", _
+                                                            "dd-MM-yyyy HH:mm:00", _
+                                                            oCI, _
+                                                            DateTimeStyles.NoCurrentDateDefault)
 
                     End Select
                 Catch ex As Exception
@@ -486,18 +494,18 @@ Public Class clsUB511
         Dim sHexH As String = Right("00" & Hex(Format$(dtSet, "HH")), 2)
         Dim sHexM As String = Right("00" & Hex(Format$(dtSet, "mm")), 2)
 
-        ' Each byte holds the numeric value of one hex digit (0–15), high digit first. Month "0C"
-        ' becomes bytes 0 and 12 at indexes 11 and 12.
-        MsgSetTime2(9) = CInt("&H" & Left$(sHexYr, 1))
-        MsgSetTime2(10) = CInt("&H" & Right$(sHexYr, 1))
-        MsgSetTime2(11) = CInt("&H" & Left$(sHexMo, 1))
-        MsgSetTime2(12) = CInt("&H" & Right$(sHexMo, 1))
-        MsgSetTime2(13) = CInt("&H" & Left$(sHexDa, 1))
-        MsgSetTime2(14) = CInt("&H" & Right$(sHexDa, 1))
-        MsgSetTime2(15) = CInt("&H" & Left$(sHexH, 1))
-        MsgSetTime2(16) = CInt("&H" & Right$(sHexH, 1))
-        MsgSetTime2(17) = CInt("&H" & Left$(sHexM, 1))
-        MsgSetTime2(18) = CInt("&H" & Right$(sHexM, 1))
+        ' Each byte holds the ASCII code of one hex digit, high digit first, as GetMachTime reads
+        ' them. Month "0C" becomes "0" and "C" at indexes 11 and 12.
+        MsgSetTime2(9) = AscW(Left$(sHexYr, 1))
+        MsgSetTime2(10) = AscW(Right$(sHexYr, 1))
+        MsgSetTime2(11) = AscW(Left$(sHexMo, 1))
+        MsgSetTime2(12) = AscW(Right$(sHexMo, 1))
+        MsgSetTime2(13) = AscW(Left$(sHexDa, 1))
+        MsgSetTime2(14) = AscW(Right$(sHexDa, 1))
+        MsgSetTime2(15) = AscW(Left$(sHexH, 1))
+        MsgSetTime2(16) = AscW(Right$(sHexH, 1))
+        MsgSetTime2(17) = AscW(Left$(sHexM, 1))
+        MsgSetTime2(18) = AscW(Right$(sHexM, 1))
 
         ' The check bytes are added after the data slots are filled, so they cover the values of
         ' this call.

@@ -320,6 +320,7 @@ ErrorHandler:
         Dim sResult As String
         ' The Locale value is a hexadecimal LCID string.
         sResult = rgkey.GetValue("Locale").ToString
+        rgkey.Close()
 
         Select Case sResult
             Case "00000411"
@@ -465,7 +466,8 @@ ErrorHandler:
     Friend Function GetDefaultDate(ByVal sLang As String, ByVal sArea As String, _
                                    ByVal sFormat As System.Globalization.CultureInfo) As DateTime
 
-        ' Every branch gives 2001-01-01 00:00, parsed in the field order of that locale.
+        ' Every branch gives 2001-01-01 00:00, parsed in the field order of that locale; "ru" and
+        ' any language not listed take it day first.
         Select Case sLang
             Case JA
                 ' "00" in the format is taken literally, so the seconds in the input must be "00".
@@ -486,9 +488,9 @@ ErrorHandler:
             Case ZH
                 Return DateTime.ParseExact("2001-01-01 00:00:00", "yyyy-MM-dd HH:mm:00", _
                                     sFormat, Globalization.DateTimeStyles.NoCurrentDateDefault)
-            Case RU
             Case Else
-
+                Return DateTime.ParseExact("01-01-2001 00:00:00", "dd-MM-yyyy HH:mm:00", _
+                                    sFormat, Globalization.DateTimeStyles.NoCurrentDateDefault)
         End Select
 
     End Function

@@ -4,7 +4,8 @@
 ' Settings, environment variables read each time they are used:
 '   ABPM_STUB_MODEL     TM-2431, UA-767PC or UB-511USB plugs in that recorder; empty or unset, no
 '                       device; OTHER-USB, an adapter with another id; any other name, a recorder
-'                       that waits for open-link and answers with model code "99".
+'                       that waits for open-link and answers with model code "99". Several names,
+'                       separated by commas, plug in several adapters in that index order.
 '   ABPM_STUB_READINGS  a text file of stored readings, one a line:
 '                       systolic diastolic pulse error event yyyy-MM-dd HH:mm
 Imports System.IO
@@ -20,6 +21,7 @@ Module D2XX_Unit_NET
 
     Private nHandle As Integer          ' handle of the open device, 0 while it is closed
     Private nLastHandle As Integer
+    Private nIndex As Integer           ' index of the device opened last
     Private lstQueue As New List(Of Byte)   ' the recorder's answers, not read yet
 
     ' The recorder: model code, link state and memory
@@ -31,8 +33,13 @@ Module D2XX_Unit_NET
     Private sPending As String          ' set command whose data frame comes next
     Private lstReadings As New List(Of String)
 
+    Private Function Models() As String()
+        Dim sModels As String = If(Environment.GetEnvironmentVariable("ABPM_STUB_MODEL"), "")
+        Return If(sModels = "", New String() {}, sModels.Split(","c))
+    End Function
+
     Private Function Model() As String
-        Return If(Environment.GetEnvironmentVariable("ABPM_STUB_MODEL"), "")
+        Return If(nIndex < Models().Length, Models()(nIndex), "")
     End Function
 
     Private Function IsOpen(ByVal lngHandle As Integer) As Boolean
@@ -52,16 +59,17 @@ Module D2XX_Unit_NET
     End Sub
 
     Public Function FT_GetNumberOfDevices(ByRef lngNumberOfDevices As Integer, ByVal pvArg1 As String, ByVal lngFlags As Integer) As Integer
-        lngNumberOfDevices = If(Model() = "", 0, 1)
+        lngNumberOfDevices = Models().Length
         Return FT_OK
     End Function
 
     ''' <summary>
-    ''' Opens the one device and makes the recorder's memory afresh: clock at the computer's local
+    ''' Opens a device and makes the recorder's memory afresh: clock at the computer's local
     ''' time, ID "0000000000", alarm schedule all zero, readings from ABPM_STUB_READINGS.
     ''' </summary>
     Public Function FT_OpenByIndex(ByVal intDeviceNumber As Integer, ByRef lngHandle As Integer) As Integer
-        If intDeviceNumber <> 0 OrElse Model() = "" Then Return FT_DEVICE_NOT_FOUND
+        If intDeviceNumber >= Models().Length Then Return FT_DEVICE_NOT_FOUND
+        nIndex = intDeviceNumber
         nLastHandle += 1
         nHandle = nLastHandle
         lngHandle = nHandle
@@ -183,8 +191,7 @@ Module D2XX_Unit_NET
             ' the data, BCC
             Dim sData As String = ""
             For i As Integer = 9 To buf.Length - 2
-                ' UB-511USB sends its clock's hex digits as their values 0-15
-                sData &= If(buf(i) < 16 AndAlso sPending = "31", Hex(buf(i)), Chr(buf(i)))
+                sData &= Chr(buf(i))
             Next
             Try
                 If sData.Length <> CInt("&H" & Chr(buf(4)) & Chr(buf(5)) & Chr(buf(6)) & Chr(buf(7))) Then Throw New FormatException

@@ -65,6 +65,10 @@ Public Class JobTests
             Assert.NotNull(c.WaitFor("RetryOver"))
             Assert.Null(c.Seen.Find(Function(s) s.StartsWith("JudgesMach")))
         End Using
+        ' A foreign adapter at index 0 does not hide the recorder behind it
+        Using c As New Caller("OTHER-USB,UA-767PC")
+            Assert.Equal("JudgesMach UA-767PC", c.WaitFor("JudgesMach"))
+        End Using
     End Sub
 
     <Fact>
@@ -88,7 +92,6 @@ Public Class JobTests
 
             Environment.SetEnvironmentVariable("ABPM_STUB_MODEL", "UA-767PC")
             c.Seen.Clear()
-            c.Abpm.StopWaitLoop(True)
             c.Abpm.StartWaitLoop()
             Assert.Equal("JudgesMach UA-767PC", c.WaitFor("JudgesMach"))
         End Using
@@ -109,14 +112,18 @@ Public Class JobTests
     <Theory>
     <MemberData(NameOf(Models))>
     Public Sub GetMachTimeGivesBackTheTimeSetInTheLocalesOrder(ByVal sModel As String)
-        ' English (US) builds the date month first; 4 March would come back as 3 April otherwise
-        Using c As Caller = Caller.Connected(sModel, "00000409")
-            Dim dtSet As New DateTime(2027, 3, 4, 10, 20, 0)
-            Dim dtGot As DateTime
-            Assert.True(c.Abpm.SetMachTime(dtSet))
-            Assert.True(c.Abpm.GetMachTime(dtGot))
-            Assert.Equal(dtSet, dtGot)
-        End Using
+        ' English (US) builds the date month first; 4 March would come back as 3 April otherwise.
+        ' Russian, like any language not listed, builds it day first.
+        For Each sLocale As String In {"00000409", "00000419"}
+            Using c As Caller = Caller.Connected(sModel, sLocale)
+                Assert.InRange((Now - c.dtMach).TotalMinutes, 0, 2)
+                Dim dtSet As New DateTime(2027, 3, 4, 10, 20, 0)
+                Dim dtGot As DateTime = Nothing
+                Assert.True(c.Abpm.SetMachTime(dtSet))
+                Assert.True(c.Abpm.GetMachTime(dtGot))
+                Assert.Equal(dtSet, dtGot)
+            End Using
+        Next
     End Sub
 
     <Theory>

@@ -45,6 +45,7 @@ Public Class RuleTests
     <InlineData("en", "GB")>
     <InlineData("fr", "FR")>
     <InlineData("zh", "CN")>
+    <InlineData("ru", "RU")>
     Public Sub GetDefaultDateIsTheFirstOf2001InEachLocale(ByVal sLang As String, ByVal sArea As String)
         Assert.Equal(New DateTime(2001, 1, 1), GetDefaultDate(sLang, sArea, New CultureInfo(sLang & "-" & sArea)))
     End Sub
