@@ -39,7 +39,8 @@ Module D2XX_Unit_NET
     End Function
 
     Private Function Model() As String
-        Return If(nIndex < Models().Length, Models()(nIndex), "")
+        Dim sModels() As String = Models()
+        Return If(nIndex < sModels.Length, sModels(nIndex), "")
     End Function
 
     Private Function IsOpen(ByVal lngHandle As Integer) As Boolean
