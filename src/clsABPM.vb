@@ -234,7 +234,7 @@ Public Class clsABPM
         ' The last flag asks only for the number of devices. A non-zero status counts as a failed
         ' tick and drops the handle.
         FT_Status = FT_GetNumberOfDevices(Dev_Num, "" & Chr(0), &H80000000)
-        If FT_Status <> 0 Then
+        If FT_Status <> FT_OK Then
             Call WriteLogFile("Err CheckConnectUSB:FT_GetNumberOfDevices:" & Format(FT_Status))
             Call FT_Close(_FT_Handle)
             _FT_Handle = 0
@@ -291,13 +291,13 @@ Public Class clsABPM
             For FT_ID = 1 To Dev_Num
                 FT_Status = FT_OpenByIndex(FT_ID - 1, _FT_Handle)
                 nDups += 1
-                If FT_Status = 0 Then
+                If FT_Status = FT_OK Then
                     ' These buffers are sized in advance because FT_GetDeviceInfo writes into
                     ' them.
                     serial = Space(16)
                     desc = Space(64)
                     FT_Status = FT_GetDeviceInfo(_FT_Handle, FT_Type, FT_LocId, serial, desc, 0)
-                    If FT_Status <> 0 Then
+                    If FT_Status <> FT_OK Then
                         Call WriteLogFile("Err CheckConnectUSB:FT_GetDeviceInfo:" & Format(FT_Status))
                         Call FT_Close(_FT_Handle)
                         _FT_Handle = 0
@@ -307,7 +307,7 @@ Public Class clsABPM
                     sVidPid = ChgVidPid(FT_LocId)
                     ' The comparison uses upper case, so ChgVidPid may return either case. A
                     ' device that does not match is closed and the next one is tried.
-                    If sVidPid.ToUpper <> "0DBC0003" Then
+                    If sVidPid.ToUpper <> VID & PID Then
                         RaiseEvent ConnectedUSB(False, "Other device")
                         Call FT_Close(_FT_Handle)
                         _FT_Handle = 0
@@ -483,21 +483,20 @@ Public Class clsABPM
         InitRS232 = False
 
         FT_Status = FT_ResetDevice(_FT_Handle)
-        If FT_Status <> 0 Then
+        If FT_Status <> FT_OK Then
             sErr = "Err InitRS232:FT_ResetDevice:" & Format(FT_Status)
             Call WriteLogFile(sErr)
             Exit Function
         End If
-        ' 3 purges both the receive and the transmit buffers, so stale bytes cannot be taken for a
-        ' reply.
-        FT_Status = FT_Purge(_FT_Handle, 3)
-        If FT_Status <> 0 Then
+        ' Both buffers are purged, so stale bytes cannot be taken for a reply.
+        FT_Status = FT_Purge(_FT_Handle, FT_PURGE_RX Or FT_PURGE_TX)
+        If FT_Status <> FT_OK Then
             sErr = "Err InitRS232:FT_Purge:" & Format(FT_Status)
             Call WriteLogFile(sErr)
             Exit Function
         End If
         FT_Status = FT_SetBaudRate(_FT_Handle, 9600)
-        If FT_Status <> 0 Then
+        If FT_Status <> FT_OK Then
             sErr = "Err InitRS232:FT_SetBaudRate:" & Format(FT_Status)
             Call WriteLogFile(sErr)
             Exit Function
@@ -505,14 +504,14 @@ Public Class clsABPM
         ' 8 data bits, 2 stop bits, no parity, at the 9600 baud set above. The recorder's serial
         ' line has to use these settings.
         FT_Status = FT_SetDataCharacteristics(_FT_Handle, 8, 2, 0)
-        If FT_Status <> 0 Then
+        If FT_Status <> FT_OK Then
             sErr = "Err InitRS232:FT_SetDataCharacteristics:" & Format(FT_Status)
             Call WriteLogFile(sErr)
             Exit Function
         End If
         ' Flow control is off. The XON and XOFF characters are passed but take no effect.
-        FT_Status = FT_SetFlowControl(_FT_Handle, 0, &H11, &H13)
-        If FT_Status <> 0 Then
+        FT_Status = FT_SetFlowControl(_FT_Handle, 0, XON, XOFF)
+        If FT_Status <> FT_OK Then
             sErr = "Err InitRS232:FT_SetFlowControl:" & Format(FT_Status)
             Call WriteLogFile(sErr)
             Exit Function
@@ -520,7 +519,7 @@ Public Class clsABPM
         ' A 1 ms latency timer passes short replies up almost at once instead of waiting for the
         ' USB buffer to fill.
         FT_Status = FT_SetLatencyTimer(_FT_Handle, 1)
-        If FT_Status <> 0 Then
+        If FT_Status <> FT_OK Then
             sErr = "Err InitRS232:FT_SetLatencyTimer:" & Format(FT_Status)
             Call WriteLogFile(sErr)
             Exit Function
@@ -546,11 +545,11 @@ Public Class clsABPM
         nRetryCnt += 1
 
         'GetMachTime using ABPM_Send_GetTime
-        Call FT_Purge(_FT_Handle, 3)
+        Call FT_Purge(_FT_Handle, FT_PURGE_RX Or FT_PURGE_TX)
         Call AddBcc(MsgGetTime)         'Digital Chk for ABPM Judges
 
         bRet = FT_Write_Bytes(_FT_Handle, MsgGetTime(0), MsgGetTime.Length, BytesWritten)
-        If bRet <> 0 Then
+        If bRet <> FT_OK Then
             sErr = "Err JudgesABPM:OpenPort1:FT_Write_Bytes:" & Format(bRet)
             Call WriteLogFile(sErr)
             Return False
@@ -563,7 +562,7 @@ Public Class clsABPM
         ' is checked.
         If WaitAndRcvtLoop(_FT_Handle, MAX_TMOUT, MAX_RETRY, SLEEP_INTVAL, False, dwRxSize, bAck, RxBuf, 26, True) Then
             bRet = FT_Write_Bytes(_FT_Handle, MsgAck2430(0), MsgAck2430.Length, BytesWritten)
-            If bRet <> 0 Then
+            If bRet <> FT_OK Then
                 sErr = "Err JudgesABPM:FT_Write_Bytes:" & Format(bRet)
                 Call WriteLogFile(sErr)
                 Return False
@@ -576,7 +575,7 @@ Public Class clsABPM
                 Return False
             End If
             'ID send & get response
-            If ((RxBuf(1) = Asc("3")) And (RxBuf(2) = Asc("0")) And (RxBuf(5) = 6)) Then
+            If ((RxBuf(1) = Asc("3")) And (RxBuf(2) = Asc("0")) And (RxBuf(5) = ACK)) Then
                 sConnected = "TM-2431"
             Else
                 ' A reply that did not come from a TM-2431 ends the probe here. The open-port
@@ -585,11 +584,11 @@ Public Class clsABPM
             End If
         Else
             'Open Port
-            Call FT_Purge(_FT_Handle, 3)
+            Call FT_Purge(_FT_Handle, FT_PURGE_RX Or FT_PURGE_TX)
             Call AddBcc(MsgOpenPort)         'Digital Chk for ABPM Judges
 
             bRet = FT_Write_Bytes(_FT_Handle, MsgOpenPort(0), MsgOpenPort.Length, BytesWritten)
-            If bRet <> 0 Then
+            If bRet <> FT_OK Then
                 sErr = "Err JudgesABPM:OpenPort2:FT_Write_Bytes:" & Format(bRet)
                 Call WriteLogFile(sErr)
                 Return False
@@ -599,7 +598,7 @@ Public Class clsABPM
 
             'Open Command Header Re-send
             bRet = FT_Write_Bytes(_FT_Handle, MsgOpenPort(0), MsgOpenPort.Length, BytesWritten)
-            If bRet <> 0 Then
+            If bRet <> FT_OK Then
                 sErr = "Err JudgesABPM:OpenPort2:FT_Write_Bytes:" & Format(bRet)
                 Call WriteLogFile(sErr)
                 Return False
@@ -608,9 +607,9 @@ Public Class clsABPM
             Call Sleep(SLEEP_INTVAL)
 
             If WaitAndRcvtLoop(_FT_Handle, MAX_TMOUT, MAX_RETRY, SLEEP_INTVAL, False, dwRxSize, bAck, RxBuf, 6, True) Then
-                If ((RxBuf(1) = Asc("7")) And (RxBuf(2) = Asc("0")) And (RxBuf(5) = 6)) Then
+                If ((RxBuf(1) = Asc("7")) And (RxBuf(2) = Asc("0")) And (RxBuf(5) = ACK)) Then
                     sConnected = "UA-767PC"
-                ElseIf ((RxBuf(1) = Asc("5")) And (RxBuf(2) = Asc("0")) And (RxBuf(5) = 6)) Then
+                ElseIf ((RxBuf(1) = Asc("5")) And (RxBuf(2) = Asc("0")) And (RxBuf(5) = ACK)) Then
                     sConnected = "UB-511USB"
                 Else
                     ' 999 is far above the limit of 30 in tmrWait_Tick, so an unknown answer stops
@@ -632,7 +631,7 @@ Public Class clsABPM
         RxBuf = Nothing
         ' This clears any bytes left over from identification before the alarm request, so the
         ' 50-byte read begins at the new reply.
-        Call FT_Purge(_FT_Handle, 3)
+        Call FT_Purge(_FT_Handle, FT_PURGE_RX Or FT_PURGE_TX)
 
         Select Case sConnected
             Case "TM-2431", "UA-767PC"
@@ -640,7 +639,7 @@ Public Class clsABPM
                 Call AddBcc(MsgGetAlarm)         'Digital Chk for ABPM Judges
 
                 bRet = FT_Write_Bytes(_FT_Handle, MsgGetAlarm(0), MsgGetAlarm.Length, BytesWritten)
-                If bRet <> 0 Then
+                If bRet <> FT_OK Then
                     sErr = "Err JudgesABPM:FT_Write_Bytes:" & Format(bRet)
                     Call WriteLogFile(sErr)
                     Return False
@@ -666,7 +665,7 @@ Public Class clsABPM
 
                 ' This NAK test runs only after the device-code test passes, so a refusal is
                 ' reported here and not as a wrong device.
-                If (RxBuf(0) = 1) And (RxBuf(5) = 21) Then                        'NACk Recieved
+                If (RxBuf(0) = SH) And (RxBuf(5) = NAK) Then                        'NACk Recieved
                     sErr = "Err JudgesABPM:Command Refused(RCV NAK)"
                     Call WriteLogFile(sErr)
                     Return False
@@ -680,7 +679,7 @@ Public Class clsABPM
                     Return False
                 End If
 
-                If (RxBuf(6) <> 2) Or (RxBuf(7) <> &H44) Then
+                If (RxBuf(6) <> SX) Or (RxBuf(7) <> &H44) Then
                     sErr = "Err JudgesABPM:Message is not right"
                     Call WriteLogFile(sErr)
                     Return False
@@ -695,7 +694,7 @@ Public Class clsABPM
                 Select Case sConnected
                     Case "TM-2431"
                         bRet = FT_Write_Bytes(_FT_Handle, MsgAck2430(0), MsgAck2430.Length, BytesWritten)
-                        If bRet <> 0 Then
+                        If bRet <> FT_OK Then
                             sErr = "Err JudgesABPM:FT_Write_Bytes:" & Format(bRet)
                             Call WriteLogFile(sErr)
                             Return False
@@ -719,7 +718,7 @@ Public Class clsABPM
                         TimeSet.min6 = CByte(CInt("&H" & Chr(RxBuf(45)).ToString & Chr(RxBuf(46)).ToString))
                     Case "UA-767PC"
                         bRet = FT_Write_Bytes(_FT_Handle, MsgAck767(0), MsgAck767.Length, BytesWritten)
-                        If bRet <> 0 Then
+                        If bRet <> FT_OK Then
                             sErr = "Err JudgesABPM:FT_Write_Bytes:" & Format(bRet)
                             Call WriteLogFile(sErr)
                             Return False
@@ -1081,7 +1080,7 @@ Public Class clsABPM
         Dim nRet As Integer
         Dim bRet As Boolean = False
 
-        Call FT_Purge(_FT_Handle, 3)
+        Call FT_Purge(_FT_Handle, FT_PURGE_RX Or FT_PURGE_TX)
 
         Call AddBcc(MsgGetTime)         'Digital Chk for ABPM Judges
 
@@ -1089,7 +1088,7 @@ Public Class clsABPM
         ' with no limit. A data reply, a failed read or a write error ends the loop.
         Do While (1)
             nRet = FT_Write_Bytes(_FT_Handle, MsgGetTime(0), MsgGetTime.Length, BytesWritten)
-            If nRet <> 0 Then
+            If nRet <> FT_OK Then
                 sErr = "Err GetMachTime:FT_Write_Bytes:" & Format(nRet)
                 Call WriteLogFile(sErr)
                 Exit Do
@@ -1106,7 +1105,7 @@ Public Class clsABPM
             ' NAK, length, format and BCC failures only set sErr. bRet stays False, so the caller
             ' gets False without an exception.
             If bAck = False Then
-                If ((Rxbuf(0) = 1) And (Rxbuf(5) = 21)) Then                        'NACk Recieved
+                If ((Rxbuf(0) = SH) And (Rxbuf(5) = NAK)) Then                        'NACk Recieved
                     sErr = "Err GetMachTime:Command Refused(RCV NAK)"
                     Call WriteLogFile(sErr)
                 Else
@@ -1115,7 +1114,7 @@ Public Class clsABPM
                         sErr = "Err GetMachTime:Lenght of Recieved Message is incomplete"
                         Call WriteLogFile(sErr)
                     Else
-                        If (Rxbuf(6) <> 2) Or (Rxbuf(7) <> &H44) Or (Rxbuf(13) <> &H41) Or (Rxbuf(14) <> &H30) Then
+                        If (Rxbuf(6) <> SX) Or (Rxbuf(7) <> &H44) Or (Rxbuf(13) <> &H41) Or (Rxbuf(14) <> &H30) Then
                             sErr = "Err GetMachTime:Message is not right"
                             Call WriteLogFile(sErr)
                         Else
@@ -1127,7 +1126,7 @@ Public Class clsABPM
                                     Case "TM-2431"
                                         'Judges Mach & PC Connected Message
                                         nRet = FT_Write_Bytes(_FT_Handle, MsgAck2430(0), MsgAck2430.Length, BytesWritten)
-                                        If nRet <> 0 Then
+                                        If nRet <> FT_OK Then
                                             sErr = "Err GetMachTime:FT_Write_Bytes:" & Format(nRet)
                                             Call WriteLogFile(sErr)
                                             Exit Do
@@ -1135,7 +1134,7 @@ Public Class clsABPM
                                     Case "UA-767PC"
                                         'Judges Mach & PC Connected Message
                                         nRet = FT_Write_Bytes(_FT_Handle, MsgAck767(0), MsgAck767.Length, BytesWritten)
-                                        If nRet <> 0 Then
+                                        If nRet <> FT_OK Then
                                             sErr = "Err GetMachTime:FT_Write_Bytes:" & Format(nRet)
                                             Call WriteLogFile(sErr)
                                             Exit Do
@@ -1143,7 +1142,7 @@ Public Class clsABPM
 
                                     Case "UB-511USB"
                                         nRet = FT_Write_Bytes(_FT_Handle, MsgAck511(0), MsgAck511.Length, BytesWritten)
-                                        If nRet <> 0 Then
+                                        If nRet <> FT_OK Then
                                             sErr = "Err GetMachTime:FT_Write_Bytes:" & Format(nRet)
                                             Call WriteLogFile(sErr)
                                             Exit Do

@@ -194,7 +194,7 @@ Public Class clsTM2431
             End If
 
             '最初の2データからコマンド拒否応答かを確認
-            If RcvData(0) = &H1 And RcvData(5) = &H15 Then
+            If RcvData(0) = SH And RcvData(5) = NAK Then
                 'コマンド拒否
                 sErr = "Err GetMachTime:Command Refused(RCV NAK)"
                 WriteLogFile(sErr)
@@ -209,7 +209,7 @@ Public Class clsTM2431
                 Exit Do
             End If
 
-            If RcvData(6) <> &H2 Or RcvData(7) <> &H44 Or RcvData(13) <> &H41 Or RcvData(14) <> &H30 Then
+            If RcvData(6) <> SX Or RcvData(7) <> &H44 Or RcvData(13) <> &H41 Or RcvData(14) <> &H30 Then
                 'メッセージ内容異常
                 sErr = "Err GetMachTime:Message is not right"
                 WriteLogFile(sErr)
@@ -367,7 +367,7 @@ Public Class clsTM2431
             End If
 
             '最初の2データからコマンド拒否応答かを確認
-            If RcvData(0) = &H1 And RcvData(5) = &H15 Then
+            If RcvData(0) = SH And RcvData(5) = NAK Then
                 'コマンド拒否
                 sErr = "Err SetMachTime:Command Refused(RCV NAK)"
                 WriteLogFile(sErr)
@@ -403,7 +403,7 @@ Public Class clsTM2431
                 End If
 
                 '最初の2データからコマンド拒否応答かを確認
-                If RcvData(0) = &H1 And RcvData(5) = &H15 Then
+                If RcvData(0) = SH And RcvData(5) = NAK Then
                     'コマンド拒否
                     sErr = "Err SetMachTime:Command Refused(RCV NAK)"
                     WriteLogFile(sErr)
@@ -472,7 +472,7 @@ Public Class clsTM2431
             End If
 
             '最初の2データからコマンド拒否応答かを確認
-            If RcvData(0) = &H1 And RcvData(5) = &H15 Then
+            If RcvData(0) = SH And RcvData(5) = NAK Then
                 'コマンド拒否
                 sErr = "Err GetAlarmInfo:Command Refused(RCV NAK)"
                 WriteLogFile(sErr)
@@ -488,7 +488,7 @@ Public Class clsTM2431
             End If
 
             '必要なデータを取得
-            If RcvData(6) <> &H2 Or RcvData(7) <> &H44 Then
+            If RcvData(6) <> SX Or RcvData(7) <> &H44 Then
                 'メッセージ内容異常
                 sErr = "Err GetAlarmInfo:Message is not right"
                 WriteLogFile(sErr)
@@ -662,7 +662,7 @@ Public Class clsTM2431
             End If
 
             '最初の2データからコマンド拒否応答かを確認
-            If RcvData(0) = &H1 And RcvData(5) = &H15 Then
+            If RcvData(0) = SH And RcvData(5) = NAK Then
                 'コマンド拒否
                 sErr = "Err SetAlarmInfo:Command Refused(RCV NAK)"
                 WriteLogFile(sErr)
@@ -695,7 +695,7 @@ Public Class clsTM2431
                 End If
 
                 '最初の2データからコマンド拒否応答かを確認
-                If RcvData(0) = &H1 And RcvData(5) = &H15 Then
+                If RcvData(0) = SH And RcvData(5) = NAK Then
                     'コマンド拒否
                     sErr = "Err SetAlarmInfo:Command Refused(RCV NAK)"
                     WriteLogFile(sErr)
@@ -773,7 +773,7 @@ Public Class clsTM2431
             'ときにも多分、リトライ合戦になるのではないかと。
 
             '最初の2データからコマンド拒否応答かを確認
-            If RcvData(0) = &H1 And RcvData(5) = &H15 Then
+            If RcvData(0) = SH And RcvData(5) = NAK Then
                 'コマンド拒否
                 sErr = "Err GetMeasData:Command Refused(RCV NAK)"
                 WriteLogFile(sErr)
@@ -795,7 +795,7 @@ Public Class clsTM2431
             End If
 
             '必要なデータを取得
-            If RcvData(6) <> &H2 Or RcvData(7) <> &H44 Then
+            If RcvData(6) <> SX Or RcvData(7) <> &H44 Then
                 'メッセージ内容異常
                 sErr = "Err GetMeasData:Message is not right"
                 WriteLogFile(sErr)
@@ -896,7 +896,7 @@ Public Class clsTM2431
             End If
 
             '最初の2データからコマンド拒否応答かを確認
-            If RcvData(0) = &H1 And RcvData(5) = &H15 Then
+            If RcvData(0) = SH And RcvData(5) = NAK Then
                 'コマンド拒否
                 sErr = "Err EraseData:Command Refused(RCV NAK)"
                 WriteLogFile(sErr)
@@ -966,7 +966,7 @@ Public Class clsTM2431
             End If
 
             '最初の2データからコマンド拒否応答かを確認
-            If RcvData(0) = &H1 And RcvData(5) = &H15 Then
+            If RcvData(0) = SH And RcvData(5) = NAK Then
                 'コマンド拒否
                 sErr = "Err GetInfo:Command Refused(RCV NAK)"
                 WriteLogFile(sErr)
@@ -982,7 +982,7 @@ Public Class clsTM2431
                 Exit Do
             End If
 
-            If RcvData(6) <> &H2 Or RcvData(7) <> &H44 Or (Not ((Not (RcvData(13) = &H41)) = RcvData(14))) = &H30 Then
+            If RcvData(6) <> SX Or RcvData(7) <> &H44 Or (Not ((Not (RcvData(13) = &H41)) = RcvData(14))) = &H30 Then
                 'メッセージ内容異常
                 sErr = "Err GetInfo:Message is not right"
                 WriteLogFile(sErr)
@@ -1056,7 +1056,7 @@ Public Class clsTM2431
             End If
 
             '最初の2データからコマンド拒否応答かを確認
-            If RcvData(0) = &H1 And RcvData(5) = &H15 Then
+            If RcvData(0) = SH And RcvData(5) = NAK Then
                 'コマンド拒否
                 sErr = "Err StartMeas:Command Refused(RCV NAK)"
                 WriteLogFile(sErr)
@@ -1114,7 +1114,7 @@ Public Class clsTM2431
             End If
 
             '最初の2データからコマンド拒否応答かを確認
-            If RcvData(0) = &H1 And RcvData(5) = &H15 Then
+            If RcvData(0) = SH And RcvData(5) = NAK Then
                 'コマンド拒否
                 sErr = "Err StopMeas:Command Refused(RCV NAK)"
                 WriteLogFile(sErr)

@@ -168,7 +168,7 @@ Public Class clsUA767
             ' Byte 5 of the short reply is compared with the final byte of MsgAck. Any other value
             ' counts as a refusal.
             ucCmmR = rBuff(5)
-            If ucCmmR = 6 Then
+            If ucCmmR = ACK Then
                 bRet = True
                 bOpenPort = True
                 sErr = ""
@@ -242,10 +242,10 @@ LBL_EXIT:
             ' Three outcomes: the MsgAck code means success, the MsgNAK code gives "Rcv NAK", and
             ' anything else gives "Rcv ?".
             ucCmmR = rBuff(5)
-            If ucCmmR = &H6 Then
+            If ucCmmR = ACK Then
                 sErr = ""
                 bRet = True
-            ElseIf (ucCmmR = &H15) Then
+            ElseIf (ucCmmR = NAK) Then
                 sErr = "Rcv NAK"
                 bRet = False
             Else
@@ -310,7 +310,7 @@ LBL_EXIT:
             End If
 
             'Check Receive NAK
-            If (rBuff(0) = &H1) And (rBuff(5) = &H15) Then
+            If (rBuff(0) = SH) And (rBuff(5) = NAK) Then
                 sErr = "Err StartMeas:Command Refused(RCV NAK)"
                 WriteLogFile(sErr)
                 Exit Do
@@ -375,7 +375,7 @@ LBL_EXIT:
 
 
             'Check Receive NAK
-            If (rBuff(0) = &H1) And (rBuff(5) = &H15) Then
+            If (rBuff(0) = SH) And (rBuff(5) = NAK) Then
                 sErr = "Err GetMachTime:Command Refused(RCV NAK)"
                 WriteLogFile(sErr)
                 Exit Do
@@ -388,7 +388,7 @@ LBL_EXIT:
                 Exit Do
             End If
 
-            If (rBuff(6) <> &H2) Or (rBuff(7) <> &H44) Or
+            If (rBuff(6) <> SX) Or (rBuff(7) <> &H44) Or
                 (rBuff(13) <> &H41) Or (rBuff(14) <> &H30) Then
                 sErr = "Err GetMachTime:Message is not right"
                 WriteLogFile(sErr)
@@ -568,7 +568,7 @@ LBL_EXIT:
             End If
 
             'Check Receive NAK
-            If (rBuff(0) = &H1) And (rBuff(5) = &H15) Then
+            If (rBuff(0) = SH) And (rBuff(5) = NAK) Then
                 sErr = "Err SetMachTime:Command Refused(RCV NAK)"
                 WriteLogFile(sErr)
                 Exit Do
@@ -603,7 +603,7 @@ LBL_EXIT:
                 End If
 
                 'Check Receive NAK
-                If (rBuff(0) = &H1) And (rBuff(5) = &H15) Then
+                If (rBuff(0) = SH) And (rBuff(5) = NAK) Then
                     sErr = "Err SetMachTime:Command Refused(RCV NAK)"
                     WriteLogFile(sErr)
                     Exit Do
@@ -670,7 +670,7 @@ LBL_EXIT:
             End If
 
             'Check Receive NAK
-            If (rBuff(0) = &H1) And (rBuff(5) = &H15) Then
+            If (rBuff(0) = SH) And (rBuff(5) = NAK) Then
                 sErr = "Err GetIDNumber:Command Refused(RCV NAK)"
                 WriteLogFile(sErr)
                 Exit Do
@@ -682,7 +682,7 @@ LBL_EXIT:
                 Exit Do
             End If
 
-            If (rBuff(6) <> &H2) Or (rBuff(7) <> &H44) Or _
+            If (rBuff(6) <> SX) Or (rBuff(7) <> &H44) Or _
                 (rBuff(13) <> &H41) Or (rBuff(14) <> &H30) Then
                 sErr = "Err GetIDNumber:Message is not right"
                 WriteLogFile(sErr)
@@ -789,7 +789,7 @@ LBL_EXIT:
             End If
 
             'Check Receive NAK
-            If (rBuff(0) = &H1) And (rBuff(5) = &H15) Then
+            If (rBuff(0) = SH) And (rBuff(5) = NAK) Then
                 sErr = "Err SetIDNumber:Command Refused(RCV NAK)"
                 WriteLogFile(sErr)
                 Exit Do
@@ -821,7 +821,7 @@ LBL_EXIT:
                 End If
 
                 'Check Receive NAK
-                If (rBuff(0) = &H1) And (rBuff(5) = &H15) Then
+                If (rBuff(0) = SH) And (rBuff(5) = NAK) Then
                     sErr = "Err SetIDNumber:Command Refused(RCV NAK)"
                     WriteLogFile(sErr)
                     Exit Do
@@ -886,7 +886,7 @@ LBL_EXIT:
             End If
 
             'Check Receive NAK
-            If (rBuff(0) = &H1) And (rBuff(5) = &H15) Then
+            If (rBuff(0) = SH) And (rBuff(5) = NAK) Then
                 sErr = "Err GetAlarmInfo:Command Refused(RCV NAK)"
                 WriteLogFile(sErr)
                 Exit Do
@@ -900,7 +900,7 @@ LBL_EXIT:
                 Exit Do
             End If
 
-            If (rBuff(6) <> &H2) Or (rBuff(7) <> &H44) Then
+            If (rBuff(6) <> SX) Or (rBuff(7) <> &H44) Then
                 sErr = "Err GetAlarmInfo:Message is not right"
                 WriteLogFile(sErr)
                 Exit Do
@@ -1022,7 +1022,7 @@ LBL_EXIT:
             End If
 
             'Check Receive NAK
-            If (rBuff(0) = &H1) And (rBuff(5) = &H15) Then
+            If (rBuff(0) = SH) And (rBuff(5) = NAK) Then
                 sErr = "Err SetAlarmInfo:Command Refused(RCV NAK)"
                 WriteLogFile(sErr)
                 Exit Do
@@ -1057,7 +1057,7 @@ LBL_EXIT:
                 End If
 
                 'Check Receive NAK
-                If (rBuff(0) = &H1) And (rBuff(5) = &H15) Then
+                If (rBuff(0) = SH) And (rBuff(5) = NAK) Then
                     sErr = "Err SetAlarmInfo:Command Refused(RCV NAK)"
                     WriteLogFile(sErr)
                     Exit Do
@@ -1126,7 +1126,7 @@ LBL_EXIT:
             End If
 
             'Check Receive NAK
-            If (rBuff(0) = &H1) And (rBuff(5) = &H15) Then
+            If (rBuff(0) = SH) And (rBuff(5) = NAK) Then
                 sErr = "Err GetMeasData:Command Refused(RCV NAK)"
                 WriteLogFile(sErr)
                 Exit Do
@@ -1145,7 +1145,7 @@ LBL_EXIT:
                 Exit Do
             End If
 
-            If (rBuff(6) <> &H2) Or (rBuff(7) <> &H44) Then
+            If (rBuff(6) <> SX) Or (rBuff(7) <> &H44) Then
                 sErr = "Err GetMeasData:Message is not right"
                 WriteLogFile(sErr)
                 Exit Do
@@ -1266,7 +1266,7 @@ LBL_EXIT:
             End If
 
             'Check Receive NAK
-            If (rBuff(0) = &H1) And (rBuff(5) = &H15) Then
+            If (rBuff(0) = SH) And (rBuff(5) = NAK) Then
                 sErr = "Err EraseData:Command Refused(RCV NAK)"
                 WriteLogFile(sErr)
                 Exit Do

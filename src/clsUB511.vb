@@ -143,15 +143,15 @@ Public Class clsUB511
             bOpenPort = True
             sErr = ""
         Else
-            ' Mode 3 clears both the receive and transmit buffers, so bytes left from an earlier
+            ' Both the receive and transmit buffers are cleared, so bytes left from an earlier
             ' exchange cannot be read as this reply. The same purge comes before every command.
-            FT_Purge(_FT_Handle, 3)
+            FT_Purge(_FT_Handle, FT_PURGE_RX Or FT_PURGE_TX)
             AddBcc(MsgOpenPort)
             Do
                 ' The open command is written twice, 100 ms apart, before a single six-byte reply
                 ' is read.
                 iSta = FT_Write_Bytes(_FT_Handle, MsgOpenPort(0), MsgOpenPort.Length, iByte)
-                If iSta <> 0 Then
+                If iSta <> FT_OK Then
                     sErr = "Err OpenPort:FT_Write_Bytes:" & Format$(iSta)
                     WriteLogFile(sErr)
                     Exit Do
@@ -160,7 +160,7 @@ Public Class clsUB511
                 Call Sleep(SLEEP_INTVAL)
 
                 iSta = FT_Write_Bytes(_FT_Handle, MsgOpenPort(0), MsgOpenPort.Length, iByte)
-                If iSta <> 0 Then
+                If iSta <> FT_OK Then
                     sErr = "Err OpenPort:FT_Write_Bytes:" & Format$(iSta)
                     WriteLogFile(sErr)
                     Exit Do
@@ -176,7 +176,7 @@ Public Class clsUB511
                 If bOver Then Continue Do
 
                 tmpByte = tmpMsg(5)
-                If tmpByte = &H6 Then
+                If tmpByte = ACK Then
                     bRet = True
                     bOpenPort = True
                     sErr = ""
@@ -213,12 +213,12 @@ Public Class clsUB511
         Dim bRet As Boolean = False
         Dim bOver As Boolean
 
-        FT_Purge(_FT_Handle, 3)
+        FT_Purge(_FT_Handle, FT_PURGE_RX Or FT_PURGE_TX)
         AddBcc(MsgClosePort)
 
         Do
             iSta = FT_Write_Bytes(_FT_Handle, MsgClosePort(0), MsgClosePort.Length, iByte)
-            If iSta <> 0 Then
+            If iSta <> FT_OK Then
                 sErr = "Err ClosePort:FT_Write_Bytes:" & Format$(iSta)
                 WriteLogFile(sErr)
                 Exit Do
@@ -232,10 +232,10 @@ Public Class clsUB511
             If bOver Then Continue Do
 
             tmpByte = tmpMsg(5)
-            If tmpByte = &H6 Then
+            If tmpByte = ACK Then
                 sErr = ""
                 bRet = True
-            ElseIf tmpByte = &H15 Then
+            ElseIf tmpByte = NAK Then
                 sErr = "Rcv NAK"
                 bRet = False
             Else
@@ -261,12 +261,12 @@ Public Class clsUB511
             Exit Function
         End If
 
-        FT_Purge(_FT_Handle, 3)
+        FT_Purge(_FT_Handle, FT_PURGE_RX Or FT_PURGE_TX)
         AddBcc(MsgStartMeas)
 
         Do
             iSta = FT_Write_Bytes(_FT_Handle, MsgStartMeas(0), MsgStartMeas.Length, iByte)
-            If iSta <> 0 Then
+            If iSta <> FT_OK Then
                 sErr = "Err StartMeas:FT_Write_Bytes:" & Format$(iSta)
                 WriteLogFile(sErr)
                 Exit Do
@@ -280,7 +280,7 @@ Public Class clsUB511
             If bOver Then Continue Do
 
             ' Only an explicit NAK is treated as refusal; any other six bytes count as success.
-            If (tmpMsg(0) = &H1) And (tmpMsg(5) = &H15) Then
+            If (tmpMsg(0) = SH) And (tmpMsg(5) = NAK) Then
                 sErr = "Err StartMeas:Command Refused(RCV NAK)"
                 WriteLogFile(sErr)
                 Exit Do
@@ -308,12 +308,12 @@ Public Class clsUB511
             Exit Function
         End If
 
-        FT_Purge(_FT_Handle, 3)
+        FT_Purge(_FT_Handle, FT_PURGE_RX Or FT_PURGE_TX)
         AddBcc(MsgGetTime)
 
         Do
             iSta = FT_Write_Bytes(_FT_Handle, MsgGetTime(0), MsgGetTime.Length, iByte)
-            If iSta <> 0 Then
+            If iSta <> FT_OK Then
                 sErr = "Err GetMachTime:FT_Write_Bytes:" & Format$(iSta)
                 WriteLogFile(sErr)
                 Exit Do
@@ -328,7 +328,7 @@ Public Class clsUB511
             Call Sleep(SLEEP_INTVAL)
             If bOver Then Continue Do
 
-            If (tmpMsg(0) = &H1) And (tmpMsg(5) = &H15) Then
+            If (tmpMsg(0) = SH) And (tmpMsg(5) = NAK) Then
                 sErr = "Err GetMachTime:Command Refused(RCV NAK)"
                 WriteLogFile(sErr)
                 Exit Do
@@ -340,7 +340,7 @@ Public Class clsUB511
                 Exit Do
             End If
 
-            If (tmpMsg(6) <> &H2) Or (tmpMsg(7) <> &H44) Or _
+            If (tmpMsg(6) <> SX) Or (tmpMsg(7) <> &H44) Or _
                (tmpMsg(13) <> &H41) Or (tmpMsg(14) <> &H30) Then
                 sErr = "Err GetMachTime:Message is not right"
                 WriteLogFile(sErr)
@@ -358,7 +358,7 @@ Public Class clsUB511
             ' ACK is sent only after length, header and check byte pass. On any failure above
             ' nothing is sent back.
             iSta = FT_Write_Bytes(_FT_Handle, MsgAck(0), MsgAck.Length, iByte)
-            If iSta <> 0 Then
+            If iSta <> FT_OK Then
                 sErr = "Err GetMachTime:FT_Write_Bytes:" & Format$(iSta)
                 WriteLogFile(sErr)
                 Exit Do
@@ -512,11 +512,11 @@ Public Class clsUB511
         AddBcc(MsgSetTime1)
         AddBcc(MsgSetTime2)
 
-        FT_Purge(_FT_Handle, 3)
+        FT_Purge(_FT_Handle, FT_PURGE_RX Or FT_PURGE_TX)
 
         Do
             iSta = FT_Write_Bytes(_FT_Handle, MsgSetTime1(0), MsgSetTime1.Length, iByte)
-            If iSta <> 0 Then
+            If iSta <> FT_OK Then
                 sErr = "Err SetMachTime:FT_Write_Bytes:" & Format$(iSta)
                 WriteLogFile(sErr)
                 Exit Do
@@ -529,7 +529,7 @@ Public Class clsUB511
             Call Sleep(SLEEP_INTVAL)
             If bOver Then Continue Do
 
-            If (tmpMsg(0) = &H1) And (tmpMsg(5) = &H15) Then
+            If (tmpMsg(0) = SH) And (tmpMsg(5) = NAK) Then
                 sErr = "Err SetMachTime:Command Refused(RCV NAK)"
                 WriteLogFile(sErr)
                 Exit Do
@@ -543,7 +543,7 @@ Public Class clsUB511
             ' acknowledged.
             Do
                 iSta = FT_Write_Bytes(_FT_Handle, MsgSetTime2(0), MsgSetTime2.Length, iByte)
-                If iSta <> 0 Then
+                If iSta <> FT_OK Then
                     sErr = "Err SetMachTime:FT_Write_Bytes:" & Format$(iSta)
                     WriteLogFile(sErr)
                     Exit Do
@@ -557,7 +557,7 @@ Public Class clsUB511
                 ' Here bOver resends only the data frame, not the command frame.
                 If bOver Then Continue Do
 
-                If (tmpMsg(0) = &H1) And (tmpMsg(5) = &H15) Then
+                If (tmpMsg(0) = SH) And (tmpMsg(5) = NAK) Then
                     sErr = "Err SetMachTime:Command Refused(RCV NAK)"
                     WriteLogFile(sErr)
                     Exit Do
@@ -584,12 +584,12 @@ Public Class clsUB511
             Exit Function
         End If
 
-        FT_Purge(_FT_Handle, 3)
+        FT_Purge(_FT_Handle, FT_PURGE_RX Or FT_PURGE_TX)
         AddBcc(MsgGetID)
 
         Do
             iSta = FT_Write_Bytes(_FT_Handle, MsgGetID(0), MsgGetID.Length, iByte)
-            If iSta <> 0 Then
+            If iSta <> FT_OK Then
                 sErr = "Err GetIDNumber:FT_Write_Bytes:" & Format$(iSta)
                 WriteLogFile(sErr)
                 Exit Do
@@ -602,7 +602,7 @@ Public Class clsUB511
             Call Sleep(SLEEP_INTVAL)
             If bOver Then Continue Do
 
-            If (tmpMsg(0) = &H1) And (tmpMsg(5) = &H15) Then
+            If (tmpMsg(0) = SH) And (tmpMsg(5) = NAK) Then
                 sErr = "Err GetIDNumber:Command Refused(RCV NAK)"
                 WriteLogFile(sErr)
                 Exit Do
@@ -616,7 +616,7 @@ Public Class clsUB511
                 Exit Do
             End If
 
-            If (tmpMsg(6) <> &H2) Or (tmpMsg(7) <> &H44) Or _
+            If (tmpMsg(6) <> SX) Or (tmpMsg(7) <> &H44) Or _
                (tmpMsg(13) <> &H41) Or (tmpMsg(14) <> &H30) Then
                 sErr = "Err GetIDNumber:Message is not right"
                 WriteLogFile(sErr)
@@ -630,7 +630,7 @@ Public Class clsUB511
             End If
 
             iSta = FT_Write_Bytes(_FT_Handle, MsgAck(0), MsgAck.Length, iByte)
-            If iSta <> 0 Then
+            If iSta <> FT_OK Then
                 sErr = "Err GetIDNumber:FT_Write_Bytes:" & Format$(iSta)
                 WriteLogFile(sErr)
                 Exit Do
@@ -682,11 +682,11 @@ Public Class clsUB511
         AddBcc(MsgSetID1)
         AddBcc(MsgSetID2)
 
-        FT_Purge(_FT_Handle, 3)
+        FT_Purge(_FT_Handle, FT_PURGE_RX Or FT_PURGE_TX)
 
         Do
             iSta = FT_Write_Bytes(_FT_Handle, MsgSetID1(0), MsgSetID1.Length, iByte)
-            If iSta <> 0 Then
+            If iSta <> FT_OK Then
                 sErr = "Err SetIDNumber:FT_Write_Bytes:" & Format$(iSta)
                 WriteLogFile(sErr)
                 Exit Do
@@ -699,7 +699,7 @@ Public Class clsUB511
             Call Sleep(SLEEP_INTVAL)
             If bOver Then Continue Do
 
-            If (tmpMsg(0) = &H1) And (tmpMsg(5) = &H15) Then
+            If (tmpMsg(0) = SH) And (tmpMsg(5) = NAK) Then
                 sErr = "Err SetIDNumber:Command Refused(RCV NAK)"
                 WriteLogFile(sErr)
                 Exit Do
@@ -709,7 +709,7 @@ Public Class clsUB511
 
             Do
                 iSta = FT_Write_Bytes(_FT_Handle, MsgSetID2(0), MsgSetID2.Length, iByte)
-                If iSta <> 0 Then
+                If iSta <> FT_OK Then
                     sErr = "Err SetIDNumber:FT_Write_Bytes:" & Format$(iSta)
                     WriteLogFile(sErr)
                     Exit Do
@@ -722,7 +722,7 @@ Public Class clsUB511
                 Call Sleep(SLEEP_INTVAL)
                 If bOver Then Continue Do
 
-                If (tmpMsg(0) = &H1) And (tmpMsg(5) = &H15) Then
+                If (tmpMsg(0) = SH) And (tmpMsg(5) = NAK) Then
                     sErr = "Err SetIDNumber:Command Refused(RCV NAK)"
                     WriteLogFile(sErr)
                     Exit Do
@@ -749,12 +749,12 @@ Public Class clsUB511
             Exit Function
         End If
 
-        FT_Purge(_FT_Handle, 3)
+        FT_Purge(_FT_Handle, FT_PURGE_RX Or FT_PURGE_TX)
         AddBcc(MsgGetAlarm)
 
         Do
             iSta = FT_Write_Bytes(_FT_Handle, MsgGetAlarm(0), MsgGetAlarm.Length, iByte)
-            If iSta <> 0 Then
+            If iSta <> FT_OK Then
                 sErr = "Err GetAlarmInfo:FT_Write_Bytes:" & Format$(iSta)
                 WriteLogFile(sErr)
                 Exit Do
@@ -770,7 +770,7 @@ Public Class clsUB511
             Call Sleep(SLEEP_INTVAL)
             If bOver Then Continue Do
 
-            If (tmpMsg(0) = &H1) And (tmpMsg(5) = &H15) Then
+            If (tmpMsg(0) = SH) And (tmpMsg(5) = NAK) Then
                 sErr = "Err GetAlarmInfo:Command Refused(RCV NAK)"
                 WriteLogFile(sErr)
                 Exit Do
@@ -784,7 +784,7 @@ Public Class clsUB511
 
             ' Unlike the clock and ID replies, only the frame header is checked here, not bytes 13
             ' and 14.
-            If (tmpMsg(6) <> &H2) Or (tmpMsg(7) <> &H44) Then
+            If (tmpMsg(6) <> SX) Or (tmpMsg(7) <> &H44) Then
                 sErr = "Err GetAlarmInfo:Message is not right"
                 WriteLogFile(sErr)
                 Exit Do
@@ -797,7 +797,7 @@ Public Class clsUB511
             End If
 
             iSta = FT_Write_Bytes(_FT_Handle, MsgAck(0), MsgAck.Length, iByte)
-            If iSta <> 0 Then
+            If iSta <> FT_OK Then
                 sErr = "Err GetAlarmInfo:FT_Write_Bytes:" & Format$(iSta)
                 WriteLogFile(sErr)
                 Exit Do
@@ -855,11 +855,11 @@ Public Class clsUB511
         AddBcc(MsgSetAlarm1)
         AddBcc(MsgSetAlarm2)
 
-        FT_Purge(_FT_Handle, 3)
+        FT_Purge(_FT_Handle, FT_PURGE_RX Or FT_PURGE_TX)
 
         Do
             iSta = FT_Write_Bytes(_FT_Handle, MsgSetAlarm1(0), MsgSetAlarm1.Length, iByte)
-            If iSta <> 0 Then
+            If iSta <> FT_OK Then
                 sErr = "Err SetAlarmInfo:FT_Write_Bytes:" & Format$(iSta)
                 WriteLogFile(sErr)
                 Exit Do
@@ -872,7 +872,7 @@ Public Class clsUB511
             Call Sleep(SLEEP_INTVAL)
             If bOver Then Continue Do
 
-            If (tmpMsg(0) = &H1) And (tmpMsg(5) = &H15) Then
+            If (tmpMsg(0) = SH) And (tmpMsg(5) = NAK) Then
                 sErr = "Err SetAlarmInfo:Command Refused(RCV NAK)"
                 WriteLogFile(sErr)
                 Exit Do
@@ -882,7 +882,7 @@ Public Class clsUB511
 
             Do
                 iSta = FT_Write_Bytes(_FT_Handle, MsgSetAlarm2(0), MsgSetAlarm2.Length, iByte)
-                If iSta <> 0 Then
+                If iSta <> FT_OK Then
                     sErr = "Err SetAlarmInfo:FT_Write_Bytes:" & Format$(iSta)
                     WriteLogFile(sErr)
                     Exit Do
@@ -896,7 +896,7 @@ Public Class clsUB511
                 Call Sleep(SLEEP_INTVAL)
                 If bOver Then Continue Do
 
-                If (tmpMsg(0) = &H1) And (tmpMsg(5) = &H15) Then
+                If (tmpMsg(0) = SH) And (tmpMsg(5) = NAK) Then
                     sErr = "Err SetAlarmInfo:Command Refused(RCV NAK)"
                     WriteLogFile(sErr)
                     Exit Do
@@ -928,7 +928,7 @@ Public Class clsUB511
             Exit Function
         End If
 
-        FT_Purge(_FT_Handle, 3)
+        FT_Purge(_FT_Handle, FT_PURGE_RX Or FT_PURGE_TX)
 
         ' Byte 5 must be chosen before AddBcc, which is given the finished array. &H30 reads only,
         ' and &H36 is the variant sent when bErase is set.
@@ -942,7 +942,7 @@ Public Class clsUB511
 
         Do
             iSta = FT_Write_Bytes(_FT_Handle, MsgGetMeasData(0), MsgGetMeasData.Length, iByte)
-            If iSta <> 0 Then
+            If iSta <> FT_OK Then
                 sErr = "Err GetMeasData:FT_Write_Bytes:" & Format$(iSta)
                 WriteLogFile(sErr)
                 Exit Do
@@ -957,7 +957,7 @@ Public Class clsUB511
             Call Sleep(SLEEP_INTVAL)
             If bOver Then Continue Do
 
-            If (tmpMsg(0) = &H1) And (tmpMsg(5) = &H15) Then
+            If (tmpMsg(0) = SH) And (tmpMsg(5) = NAK) Then
                 sErr = "Err GetMeasData:Command Refused(RCV NAK)"
                 WriteLogFile(sErr)
                 Exit Do
@@ -976,14 +976,14 @@ Public Class clsUB511
                 Exit Do
             End If
 
-            If (tmpMsg(6) <> &H2) Or (tmpMsg(7) <> &H44) Then
+            If (tmpMsg(6) <> SX) Or (tmpMsg(7) <> &H44) Then
                 sErr = "Err GetMeasData:Message is not right"
                 WriteLogFile(sErr)
                 Exit Do
             End If
 
             iSta = FT_Write_Bytes(_FT_Handle, MsgAck(0), MsgAck.Length, iByte)
-            If iSta <> 0 Then
+            If iSta <> FT_OK Then
                 sErr = "Err GetMeasData:FT_Write_Bytes:" & Format$(iSta)
                 WriteLogFile(sErr)
                 Exit Do
@@ -1045,12 +1045,12 @@ Public Class clsUB511
             Exit Function
         End If
 
-        FT_Purge(_FT_Handle, 3)
+        FT_Purge(_FT_Handle, FT_PURGE_RX Or FT_PURGE_TX)
         AddBcc(MsgEraseData)
 
         Do
             iSta = FT_Write_Bytes(_FT_Handle, MsgEraseData(0), MsgEraseData.Length, iByte)
-            If iSta <> 0 Then
+            If iSta <> FT_OK Then
                 sErr = "Err EraseData:FT_Write_Bytes:" & Format$(iSta)
                 WriteLogFile(sErr)
                 Exit Do
@@ -1063,7 +1063,7 @@ Public Class clsUB511
             Call Sleep(SLEEP_INTVAL)
             If bOver Then Continue Do
 
-            If (tmpMsg(0) = &H1) And (tmpMsg(5) = &H15) Then
+            If (tmpMsg(0) = SH) And (tmpMsg(5) = NAK) Then
                 sErr = "Err EraseData:Command Refused(RCV NAK)"
                 WriteLogFile(sErr)
                 Exit Do

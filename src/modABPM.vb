@@ -262,7 +262,7 @@ ErrorHandler:
                     ' A reply with SH at byte 0 and NAK at byte 5 ends the wait at once with
                     ' success and no retry, even in measurement mode, so the caller must check
                     ' byteData itself to tell a NAK from data.
-                    If nGetSize >= 6 AndAlso (byteData(0) = &H1S And byteData(5) = &H15S) Then
+                    If nGetSize >= 6 AndAlso (byteData(0) = SH And byteData(5) = NAK) Then
                         bRetry = False
                         Return True
                     Else
