@@ -536,10 +536,10 @@ Public Class clsABPM
                                 ByRef sErr As String, _
                                 ByRef nRetryCnt As Integer, _
                                 ByRef dtMach As DateTime) As Boolean
-        Dim bRet As Integer
+        Dim nRet As Integer
         Dim BytesWritten As Integer
-        Dim dwRxSize As Integer
-        Dim bAck As Boolean
+        Dim nRetry As Integer
+        Dim bRetry As Boolean
         Dim RxBuf() As Byte = Nothing
 
         nRetryCnt += 1
@@ -548,9 +548,9 @@ Public Class clsABPM
         Call FT_Purge(_FT_Handle, FT_PURGE_RX Or FT_PURGE_TX)
         Call AddBcc(MsgGetTime)         'Digital Chk for ABPM Judges
 
-        bRet = FT_Write_Bytes(_FT_Handle, MsgGetTime(0), MsgGetTime.Length, BytesWritten)
-        If bRet <> FT_OK Then
-            sErr = "Err JudgesABPM:OpenPort1:FT_Write_Bytes:" & Format(bRet)
+        nRet = FT_Write_Bytes(_FT_Handle, MsgGetTime(0), MsgGetTime.Length, BytesWritten)
+        If nRet <> FT_OK Then
+            sErr = "Err JudgesABPM:OpenPort1:FT_Write_Bytes:" & Format(nRet)
             Call WriteLogFile(sErr)
             Return False
         End If
@@ -560,10 +560,10 @@ Public Class clsABPM
         ' The recorder is identified by reply. A 26-byte reply to the time request, with "3","0"
         ' at bytes 1 and 2 and ACK (6) at byte 5, means TM-2431. The ACK goes back before the BCC
         ' is checked.
-        If WaitAndRcvtLoop(_FT_Handle, MAX_TMOUT, MAX_RETRY, SLEEP_INTVAL, False, dwRxSize, bAck, RxBuf, 26, True) Then
-            bRet = FT_Write_Bytes(_FT_Handle, MsgAck2430(0), MsgAck2430.Length, BytesWritten)
-            If bRet <> FT_OK Then
-                sErr = "Err JudgesABPM:FT_Write_Bytes:" & Format(bRet)
+        If WaitAndRcvtLoop(_FT_Handle, MAX_TMOUT, MAX_RETRY, SLEEP_INTVAL, False, nRetry, bRetry, RxBuf, 26, True) Then
+            nRet = FT_Write_Bytes(_FT_Handle, MsgAck2430(0), MsgAck2430.Length, BytesWritten)
+            If nRet <> FT_OK Then
+                sErr = "Err JudgesABPM:FT_Write_Bytes:" & Format(nRet)
                 Call WriteLogFile(sErr)
                 Return False
             End If
@@ -587,9 +587,9 @@ Public Class clsABPM
             Call FT_Purge(_FT_Handle, FT_PURGE_RX Or FT_PURGE_TX)
             Call AddBcc(MsgOpenPort)         'Digital Chk for ABPM Judges
 
-            bRet = FT_Write_Bytes(_FT_Handle, MsgOpenPort(0), MsgOpenPort.Length, BytesWritten)
-            If bRet <> FT_OK Then
-                sErr = "Err JudgesABPM:OpenPort2:FT_Write_Bytes:" & Format(bRet)
+            nRet = FT_Write_Bytes(_FT_Handle, MsgOpenPort(0), MsgOpenPort.Length, BytesWritten)
+            If nRet <> FT_OK Then
+                sErr = "Err JudgesABPM:OpenPort2:FT_Write_Bytes:" & Format(nRet)
                 Call WriteLogFile(sErr)
                 Return False
             End If
@@ -597,16 +597,16 @@ Public Class clsABPM
             Call Sleep(SLEEP_INTVAL)
 
             'Open Command Header Re-send
-            bRet = FT_Write_Bytes(_FT_Handle, MsgOpenPort(0), MsgOpenPort.Length, BytesWritten)
-            If bRet <> FT_OK Then
-                sErr = "Err JudgesABPM:OpenPort2:FT_Write_Bytes:" & Format(bRet)
+            nRet = FT_Write_Bytes(_FT_Handle, MsgOpenPort(0), MsgOpenPort.Length, BytesWritten)
+            If nRet <> FT_OK Then
+                sErr = "Err JudgesABPM:OpenPort2:FT_Write_Bytes:" & Format(nRet)
                 Call WriteLogFile(sErr)
                 Return False
             End If
 
             Call Sleep(SLEEP_INTVAL)
 
-            If WaitAndRcvtLoop(_FT_Handle, MAX_TMOUT, MAX_RETRY, SLEEP_INTVAL, False, dwRxSize, bAck, RxBuf, 6, True) Then
+            If WaitAndRcvtLoop(_FT_Handle, MAX_TMOUT, MAX_RETRY, SLEEP_INTVAL, False, nRetry, bRetry, RxBuf, 6, True) Then
                 If ((RxBuf(1) = Asc("7")) And (RxBuf(2) = Asc("0")) And (RxBuf(5) = ACK)) Then
                     sConnected = "UA-767PC"
                 ElseIf ((RxBuf(1) = Asc("5")) And (RxBuf(2) = Asc("0")) And (RxBuf(5) = ACK)) Then
@@ -638,9 +638,9 @@ Public Class clsABPM
                 'Connect Response Send
                 Call AddBcc(MsgGetAlarm)         'Digital Chk for ABPM Judges
 
-                bRet = FT_Write_Bytes(_FT_Handle, MsgGetAlarm(0), MsgGetAlarm.Length, BytesWritten)
-                If bRet <> FT_OK Then
-                    sErr = "Err JudgesABPM:FT_Write_Bytes:" & Format(bRet)
+                nRet = FT_Write_Bytes(_FT_Handle, MsgGetAlarm(0), MsgGetAlarm.Length, BytesWritten)
+                If nRet <> FT_OK Then
+                    sErr = "Err JudgesABPM:FT_Write_Bytes:" & Format(nRet)
                     Call WriteLogFile(sErr)
                     Return False
                 End If
@@ -649,7 +649,7 @@ Public Class clsABPM
 
                 ' The reply is expected to be 50 bytes: an ACK frame in bytes 0 to 5, then a data
                 ' frame from byte 6, as the layout comment below shows.
-                If WaitAndRcvtLoop(_FT_Handle, MAX_TMOUT, MAX_RETRY, SLEEP_INTVAL, False, dwRxSize, bAck, RxBuf, 50, False) Then
+                If WaitAndRcvtLoop(_FT_Handle, MAX_TMOUT, MAX_RETRY, SLEEP_INTVAL, False, nRetry, bRetry, RxBuf, 50, False) Then
                     Call Sleep(SLEEP_INTVAL)
 
                     '<ACK>1CP30<CR><LF>0<ACK>　or <ACK>1CP70<CR><LF>0<ACK>
@@ -693,9 +693,9 @@ Public Class clsABPM
 
                 Select Case sConnected
                     Case "TM-2431"
-                        bRet = FT_Write_Bytes(_FT_Handle, MsgAck2430(0), MsgAck2430.Length, BytesWritten)
-                        If bRet <> FT_OK Then
-                            sErr = "Err JudgesABPM:FT_Write_Bytes:" & Format(bRet)
+                        nRet = FT_Write_Bytes(_FT_Handle, MsgAck2430(0), MsgAck2430.Length, BytesWritten)
+                        If nRet <> FT_OK Then
+                            sErr = "Err JudgesABPM:FT_Write_Bytes:" & Format(nRet)
                             Call WriteLogFile(sErr)
                             Return False
                         End If
@@ -717,9 +717,9 @@ Public Class clsABPM
                         TimeSet.hour6 = CByte(CInt("&H" & Chr(RxBuf(43)).ToString & Chr(RxBuf(44)).ToString))
                         TimeSet.min6 = CByte(CInt("&H" & Chr(RxBuf(45)).ToString & Chr(RxBuf(46)).ToString))
                     Case "UA-767PC"
-                        bRet = FT_Write_Bytes(_FT_Handle, MsgAck767(0), MsgAck767.Length, BytesWritten)
-                        If bRet <> FT_OK Then
-                            sErr = "Err JudgesABPM:FT_Write_Bytes:" & Format(bRet)
+                        nRet = FT_Write_Bytes(_FT_Handle, MsgAck767(0), MsgAck767.Length, BytesWritten)
+                        If nRet <> FT_OK Then
+                            sErr = "Err JudgesABPM:FT_Write_Bytes:" & Format(nRet)
                             Call WriteLogFile(sErr)
                             Return False
                         End If
@@ -1069,9 +1069,9 @@ Public Class clsABPM
     End Function
 
     Friend Function GetMachTimeForAutoJudge(ByRef dtMachTime As DateTime, Optional ByRef sErr As String = "") As Boolean
-        Dim dwRxSize As Integer
+        Dim nRetry As Integer
         Dim BytesWritten As Integer
-        Dim bAck As Boolean
+        Dim bRetry As Boolean
         Dim Rxbuf() As Byte = Nothing
         Dim sYY, sMM, sDD, sHH, sNN As String
         Dim culMach As System.Globalization.CultureInfo
@@ -1084,8 +1084,9 @@ Public Class clsABPM
 
         Call AddBcc(MsgGetTime)         'Digital Chk for ABPM Judges
 
-        ' This loop runs once, unless an ACK-only reply arrives. That case sends the request again
-        ' with no limit. A data reply, a failed read or a write error ends the loop.
+        ' This loop runs once, unless WaitAndRcvtLoop sets bRetry after a timeout short of the last
+        ' retry. That case sends the request again. A data reply, a failed read or a write error
+        ' ends the loop.
         Do While (1)
             nRet = FT_Write_Bytes(_FT_Handle, MsgGetTime(0), MsgGetTime.Length, BytesWritten)
             If nRet <> FT_OK Then
@@ -1096,7 +1097,7 @@ Public Class clsABPM
 
             Call Sleep(SLEEP_INTVAL)
 
-            If WaitAndRcvtLoop(_FT_Handle, MAX_TMOUT, MAX_RETRY, SLEEP_INTVAL, False, dwRxSize, bAck, Rxbuf, 26, False) = False Then
+            If WaitAndRcvtLoop(_FT_Handle, MAX_TMOUT, MAX_RETRY, SLEEP_INTVAL, False, nRetry, bRetry, Rxbuf, 26, False) = False Then
                 Exit Do
             End If
 
@@ -1104,7 +1105,7 @@ Public Class clsABPM
 
             ' NAK, length, format and BCC failures only set sErr. bRet stays False, so the caller
             ' gets False without an exception.
-            If bAck = False Then
+            If bRetry = False Then
                 If ((Rxbuf(0) = SH) And (Rxbuf(5) = NAK)) Then                        'NACk Recieved
                     sErr = "Err GetMachTime:Command Refused(RCV NAK)"
                     Call WriteLogFile(sErr)

@@ -233,32 +233,32 @@ Public Class clsTM2431
             End If
 
             '年月日時分秒のセット
-            Dim nYear As String = "&H" & Chr(RcvData(15)).ToString & Chr(RcvData(16)).ToString
+            Dim sYear As String = "&H" & Chr(RcvData(15)).ToString & Chr(RcvData(16)).ToString
             ' Each field arrives as two ASCII hex digits, and prefixing "&H" lets CInt parse the
             ' pair: "7C" gives 124, then 2024. Only minutes are sent, so seconds are fixed to 00
             ' in the parse below.
-            nYear = Format(CInt(nYear) + 1900, "0000")
-            Dim nMonth As String = "&H" & Chr(RcvData(17)).ToString & Chr(RcvData(18)).ToString
-            nMonth = Format(CInt(nMonth), "00")
-            Dim nDay As String = "&H" & Chr(RcvData(19)).ToString & Chr(RcvData(20)).ToString
-            nDay = Format(CInt(nDay), "00")
-            Dim nHour As String = "&H" & Chr(RcvData(21)).ToString & Chr(RcvData(22)).ToString
-            nHour = Format(CInt(nHour), "00")
-            Dim nMin As String = "&H" & Chr(RcvData(23)).ToString & Chr(RcvData(24)).ToString
-            nMin = Format(CInt(nMin), "00")
+            sYear = Format(CInt(sYear) + 1900, "0000")
+            Dim sMonth As String = "&H" & Chr(RcvData(17)).ToString & Chr(RcvData(18)).ToString
+            sMonth = Format(CInt(sMonth), "00")
+            Dim sDay As String = "&H" & Chr(RcvData(19)).ToString & Chr(RcvData(20)).ToString
+            sDay = Format(CInt(sDay), "00")
+            Dim sHour As String = "&H" & Chr(RcvData(21)).ToString & Chr(RcvData(22)).ToString
+            sHour = Format(CInt(sHour), "00")
+            Dim sMin As String = "&H" & Chr(RcvData(23)).ToString & Chr(RcvData(24)).ToString
+            sMin = Format(CInt(sMin), "00")
 
             ' A reply that passes every frame check but holds an impossible date still returns
             ' True, with dtMachTime set to Nothing. Callers must test for that value, not just the
             ' return.
-            If Not ChkCorrectDateTime(nYear, nMonth, nDay, nHour, nMin) Then
+            If Not ChkCorrectDateTime(sYear, sMonth, sDay, sHour, sMin) Then
 
                 dtMachTime = Nothing
                 Return True
             Else
                 ' This builds a name such as "en-US", or just "ja" when sArea is empty. The
                 ' CultureInfo is created before the Try, so a name it rejects is not caught below.
-                Dim sLCID As String = sLang & IIf(sArea = "", "", "-" & sArea)
-                Dim ci As New CultureInfo(sLCID, True)
+                Dim sCulture As String = sLang & IIf(sArea = "", "", "-" & sArea)
+                Dim ci As New CultureInfo(sCulture, True)
 
                 Try
                     ' Each branch builds the string in the same field order as its format pattern.
@@ -266,20 +266,20 @@ Public Class clsTM2431
                     ' back to GetDefaultDate.
                     Select Case sLang
                         Case "ja"
-                            dtMachTime = System.DateTime.ParseExact(nYear & "/" & nMonth & "/" & nDay & " " & nHour & ":" & nMin & ":00", "yyyy/MM/dd HH:mm:00", ci, DateTimeStyles.NoCurrentDateDefault)
+                            dtMachTime = System.DateTime.ParseExact(sYear & "/" & sMonth & "/" & sDay & " " & sHour & ":" & sMin & ":00", "yyyy/MM/dd HH:mm:00", ci, DateTimeStyles.NoCurrentDateDefault)
                         Case "en"
                             Select Case sArea
                                 Case "US"
-                                    dtMachTime = System.DateTime.ParseExact(nMonth & "-" & nDay & "-" & nYear & " " & nHour & ":" & nMin & ":00", "MM-dd-yyyy HH:mm:00", ci, DateTimeStyles.NoCurrentDateDefault)
+                                    dtMachTime = System.DateTime.ParseExact(sMonth & "-" & sDay & "-" & sYear & " " & sHour & ":" & sMin & ":00", "MM-dd-yyyy HH:mm:00", ci, DateTimeStyles.NoCurrentDateDefault)
                                 Case Else
-                                    dtMachTime = System.DateTime.ParseExact(nDay & "-" & nMonth & "-" & nYear & " " & nHour & ":" & nMin & ":00", "dd-MM-yyyy HH:mm:00", ci, DateTimeStyles.NoCurrentDateDefault)
+                                    dtMachTime = System.DateTime.ParseExact(sDay & "-" & sMonth & "-" & sYear & " " & sHour & ":" & sMin & ":00", "dd-MM-yyyy HH:mm:00", ci, DateTimeStyles.NoCurrentDateDefault)
                             End Select
                         Case "fr", "es"
-                            dtMachTime = System.DateTime.ParseExact(nDay & "-" & nMonth & "-" & nYear & " " & nHour & ":" & nMin & ":00", "dd-MM-yyyy HH:mm:00", ci, DateTimeStyles.NoCurrentDateDefault)
+                            dtMachTime = System.DateTime.ParseExact(sDay & "-" & sMonth & "-" & sYear & " " & sHour & ":" & sMin & ":00", "dd-MM-yyyy HH:mm:00", ci, DateTimeStyles.NoCurrentDateDefault)
                         Case "zh"
-                            dtMachTime = System.DateTime.ParseExact(nYear & "-" & nMonth & "-" & nDay & " " & nHour & ":" & nMin & ":00", "yyyy-MM-dd HH:mm:00", ci, DateTimeStyles.NoCurrentDateDefault)
+                            dtMachTime = System.DateTime.ParseExact(sYear & "-" & sMonth & "-" & sDay & " " & sHour & ":" & sMin & ":00", "yyyy-MM-dd HH:mm:00", ci, DateTimeStyles.NoCurrentDateDefault)
                         Case Else
-                            dtMachTime = System.DateTime.ParseExact(nDay & "-" & nMonth & "-" & nYear & " " & nHour & ":" & nMin & ":00", "dd-MM-yyyy HH:mm:00", ci, DateTimeStyles.NoCurrentDateDefault)
+                            dtMachTime = System.DateTime.ParseExact(sDay & "-" & sMonth & "-" & sYear & " " & sHour & ":" & sMin & ":00", "dd-MM-yyyy HH:mm:00", ci, DateTimeStyles.NoCurrentDateDefault)
                     End Select
                 Catch ex As Exception
                     dtMachTime = GetDefaultDate(sLang, sArea, ci)

@@ -104,10 +104,10 @@ Public Class clsUA767
     ''' expected values at bytes 1 and 2.
     ''' </summary>
     Friend Function OpenPort(ByVal bKickMode As Boolean, Optional ByRef sErr As String = "") As Boolean
-        Dim rBytes As Boolean  'is return bytes?
+        Dim bRetry As Boolean  'Send again?
         Dim rBuff() As Byte = Nothing
         Dim BytesWritten As Integer
-        Dim BytesRead As Integer
+        Dim nRetry As Integer
         Dim ftStatus As Integer
 
         Dim bRet As Boolean = False
@@ -153,15 +153,15 @@ Public Class clsUA767
 
             'Recieve contact message
             If WaitAndRcvtLoop(_FT_Handle, MAX_TMOUT,
-                    MAX_RETRY, SLEEP_INTVAL, False, BytesRead, rBytes, rBuff, 6, False) = False Then
+                    MAX_RETRY, SLEEP_INTVAL, False, nRetry, bRetry, rBuff, 6, False) = False Then
                 Exit Do
             End If
 
             D2XX_Unit_NET.Sleep(SLEEP_INTVAL)
 
-            ' When rBytes comes back True, the whole command is sent again from the top of the
+            ' When bRetry comes back True, the whole command is sent again from the top of the
             ' loop.
-            If rBytes = True Then
+            If bRetry = True Then
                 Continue Do
             End If
 
@@ -203,10 +203,10 @@ LBL_EXIT:
     ''' Does not check bOpenPort, so it can be sent whether or not OpenPort succeeded.
     ''' </summary>
     Friend Function ClosePort(Optional ByRef sErr As String = "") As Boolean
-        Dim rBytes As Boolean  'is return bytes?
+        Dim bRetry As Boolean  'Send again?
         Dim rBuff() As Byte = Nothing
         Dim BytesWritten As Integer
-        Dim BytesRead As Integer
+        Dim nRetry As Integer
         Dim ftStatus As Integer
 
         Dim bRet As Boolean = False
@@ -229,13 +229,13 @@ LBL_EXIT:
 
             'Recieve contact message
             If WaitAndRcvtLoop(_FT_Handle, MAX_TMOUT,
-                    MAX_RETRY, SLEEP_INTVAL, False, BytesRead, rBytes, rBuff, 6, False) = False Then
+                    MAX_RETRY, SLEEP_INTVAL, False, nRetry, bRetry, rBuff, 6, False) = False Then
                 Exit Do
             End If
 
             D2XX_Unit_NET.Sleep(SLEEP_INTVAL)
 
-            If rBytes = True Then
+            If bRetry = True Then
                 Continue Do
             End If
 
@@ -266,10 +266,10 @@ LBL_EXIT:
     ''' Only the 6-byte short reply is read. No data frame follows.
     ''' </summary>
     Friend Function StartMeas(Optional ByRef sErr As String = "") As Boolean
-        Dim rBytes As Boolean       'Is Recieve more bytes?
+        Dim bRetry As Boolean       'Send again?
         Dim rBuff() As Byte = Nothing   'Recieve buffer
         Dim BytesWritten As Integer 'Writed Bytes
-        Dim BytesRead As Integer    'Read Bytes
+        Dim nRetry As Integer       'Retries used
         Dim ftStatus As Integer     'Mehtod result
 
         Dim bRet As Boolean = False
@@ -299,13 +299,13 @@ LBL_EXIT:
 
             'Recieve contact message
             If WaitAndRcvtLoop(_FT_Handle, MAX_TMOUT, MAX_RETRY, SLEEP_INTVAL, _
-                               False, BytesRead, rBytes, rBuff, 6, False) = False Then
+                               False, nRetry, bRetry, rBuff, 6, False) = False Then
                 Exit Do
             End If
 
             D2XX_Unit_NET.Sleep(SLEEP_INTVAL)
 
-            If rBytes = True Then
+            If bRetry = True Then
                 Continue Do
             End If
 
@@ -329,10 +329,10 @@ LBL_EXIT:
     ''' gets five two-hex-digit fields from bytes 15 to 24.
     ''' </summary>
     Friend Function GetMachTime(ByRef dtMachTime As Date, Optional ByRef sErr As String = "") As Boolean
-        Dim rBytes As Boolean       'Is Recieve more bytes?
+        Dim bRetry As Boolean       'Send again?
         Dim rBuff() As Byte = Nothing   'Recieve buffer
         Dim BytesWritten As Integer 'Writed Bytes
-        Dim BytesRead As Integer    'Read Bytes
+        Dim nRetry As Integer       'Retries used
         Dim ftStatus As Integer     'Mehtod result
 
         Dim bRet As Boolean = False
@@ -363,13 +363,13 @@ LBL_EXIT:
 
             'Receive Contactmessage
             If WaitAndRcvtLoop(_FT_Handle, MAX_TMOUT, MAX_RETRY, SLEEP_INTVAL,
-                               False, BytesRead, rBytes, rBuff, 26, False) = False Then
+                               False, nRetry, bRetry, rBuff, 26, False) = False Then
                 Exit Do
             End If
 
             D2XX_Unit_NET.Sleep(SLEEP_INTVAL)
 
-            If rBytes = True Then
+            If bRetry = True Then
                 Continue Do
             End If
 
@@ -493,10 +493,10 @@ LBL_EXIT:
     ''' date is sent.
     ''' </summary>
     Friend Function SetMachTime(ByVal dtSet As Date, Optional ByRef sErr As String = "") As Boolean
-        Dim rBytes As Boolean       'Is Recieve more bytes?
+        Dim bRetry As Boolean       'Send again?
         Dim rBuff() As Byte = Nothing   'Recieve buffer
         Dim BytesWritten As Integer 'Writed Bytes
-        Dim BytesRead As Integer    'Read Bytes
+        Dim nRetry As Integer       'Retries used
         Dim ftStatus As Integer     'Mehtod result
 
         Dim bRet As Boolean = False
@@ -557,13 +557,13 @@ LBL_EXIT:
 
             'Receive contact message
             If WaitAndRcvtLoop(_FT_Handle, MAX_TMOUT, MAX_RETRY, SLEEP_INTVAL, _
-                                False, BytesRead, rBytes, rBuff, 6, False) = False Then
+                                False, nRetry, bRetry, rBuff, 6, False) = False Then
                 Exit Do
             End If
 
             D2XX_Unit_NET.Sleep(SLEEP_INTVAL)
 
-            If rBytes = True Then
+            If bRetry = True Then
                 Continue Do
             End If
 
@@ -576,7 +576,7 @@ LBL_EXIT:
 
 
             'Send 2nd Command
-            BytesRead = 0
+            nRetry = 0
             ' The inner loop repeats only the second message. Exit Do here leaves just this inner
             ' loop, with bRet still False.
             Do
@@ -592,13 +592,13 @@ LBL_EXIT:
 
                 'Receive contact message
                 If WaitAndRcvtLoop(_FT_Handle, MAX_TMOUT, MAX_RETRY, SLEEP_INTVAL, _
-                                    False, BytesRead, rBytes, rBuff, 6, False) = False Then
+                                    False, nRetry, bRetry, rBuff, 6, False) = False Then
                     Exit Do
                 End If
 
                 D2XX_Unit_NET.Sleep(SLEEP_INTVAL)
 
-                If rBytes = True Then
+                If bRetry = True Then
                     Continue Do
                 End If
 
@@ -628,10 +628,10 @@ LBL_EXIT:
     ''' down to index 15.
     ''' </summary>
     Friend Function GetIDNumber(ByRef sIDNumber As String, Optional ByRef sErr As String = "") As Boolean
-        Dim rBytes As Boolean       'Is Recieve more bytes?
+        Dim bRetry As Boolean       'Send again?
         Dim rBuff() As Byte = Nothing   'Recieve buffer
         Dim BytesWritten As Integer 'Writed Bytes
-        Dim BytesRead As Integer    'Read Bytes
+        Dim nRetry As Integer       'Retries used
         Dim ftStatus As Integer     'Mehtod result
 
         Dim bRet As Boolean = False
@@ -659,13 +659,13 @@ LBL_EXIT:
 
             'Recieve Contact message
             If WaitAndRcvtLoop(_FT_Handle, MAX_TMOUT, MAX_RETRY, SLEEP_INTVAL, _
-                                False, BytesRead, rBytes, rBuff, 26, False) = False Then
+                                False, nRetry, bRetry, rBuff, 26, False) = False Then
                 Exit Do
             End If
 
             D2XX_Unit_NET.Sleep(SLEEP_INTVAL)
 
-            If rBytes = True Then
+            If bRetry = True Then
                 Continue Do
             End If
 
@@ -729,10 +729,10 @@ LBL_EXIT:
     ''' 10 characters. Characters after the tenth are ignored.
     ''' </summary>
     Friend Function SetIDNumber(ByVal sIDNumber As String, Optional ByRef sErr As String = "") As Boolean
-        Dim rBytes As Boolean       'Is Recieve more bytes?
+        Dim bRetry As Boolean       'Send again?
         Dim rBuff() As Byte = Nothing   'Recieve buffer
         Dim BytesWritten As Integer 'Writed Bytes
-        Dim BytesRead As Integer    'Read Bytes
+        Dim nRetry As Integer       'Retries used
         Dim ftStatus As Integer     'Mehtod result
 
         Dim bRet As Boolean = False
@@ -778,13 +778,13 @@ LBL_EXIT:
 
             'Receive contact message
             If WaitAndRcvtLoop(_FT_Handle, MAX_TMOUT, MAX_RETRY, SLEEP_INTVAL, _
-                                False, BytesRead, rBytes, rBuff, 6, False) = False Then
+                                False, nRetry, bRetry, rBuff, 6, False) = False Then
                 Exit Do
             End If
 
             D2XX_Unit_NET.Sleep(SLEEP_INTVAL)
 
-            If rBytes = True Then
+            If bRetry = True Then
                 Continue Do
             End If
 
@@ -796,7 +796,7 @@ LBL_EXIT:
             End If
 
             'Send 2nd Command 
-            BytesRead = 0
+            nRetry = 0
             Do
                 'Send Command
                 ftStatus = D2XX_Unit_NET.FT_Write_Bytes(_FT_Handle, MsgSetID2(0), MsgSetID2.Length, BytesWritten)
@@ -810,13 +810,13 @@ LBL_EXIT:
 
                 'Receive contact message
                 If WaitAndRcvtLoop(_FT_Handle, MAX_TMOUT, MAX_RETRY, SLEEP_INTVAL, _
-                                    False, BytesRead, rBytes, rBuff, 6, False) = False Then
+                                    False, nRetry, bRetry, rBuff, 6, False) = False Then
                     Exit Do
                 End If
 
                 D2XX_Unit_NET.Sleep(SLEEP_INTVAL)
 
-                If rBytes = True Then
+                If bRetry = True Then
                     Continue Do
                 End If
 
@@ -844,10 +844,10 @@ LBL_EXIT:
     ''' to 46.
     ''' </summary>
     Friend Function GetAlarmInfo(ByRef TimeSet As clsABPM.tTimeSet, Optional ByRef sErr As String = "") As Boolean
-        Dim rBytes As Boolean       'Is Recieve more bytes?
+        Dim bRetry As Boolean       'Send again?
         Dim rBuff() As Byte = Nothing   'Recieve buffer
         Dim BytesWritten As Integer 'Writed Bytes
-        Dim BytesRead As Integer    'Read Bytes
+        Dim nRetry As Integer       'Retries used
         Dim ftStatus As Integer     'Mehtod result
 
         Dim bRet As Boolean = False
@@ -875,13 +875,13 @@ LBL_EXIT:
 
             'Receive contact message
             If WaitAndRcvtLoop(_FT_Handle, MAX_TMOUT, MAX_RETRY, SLEEP_INTVAL, _
-                                False, BytesRead, rBytes, rBuff, 50, False) = False Then
+                                False, nRetry, bRetry, rBuff, 50, False) = False Then
                 Exit Do
             End If
 
             D2XX_Unit_NET.Sleep(SLEEP_INTVAL)
 
-            If rBytes = True Then
+            If bRetry = True Then
                 Continue Do
             End If
 
@@ -965,10 +965,10 @@ LBL_EXIT:
     ''' 40, with two bytes per value.
     ''' </summary>
     Friend Function SetAlarmInfo(ByVal TimeSet As clsABPM.tTimeSet, Optional ByRef sErr As String = "") As Boolean
-        Dim rBytes As Boolean       'Is Recieve more bytes?
+        Dim bRetry As Boolean       'Send again?
         Dim rBuff() As Byte = Nothing   'Recieve buffer
         Dim BytesWritten As Integer 'Writed Bytes
-        Dim BytesRead As Integer    'Read Bytes
+        Dim nRetry As Integer       'Retries used
         Dim ftStatus As Integer     'Mehtod result
 
         Dim bRet As Boolean = False
@@ -1011,13 +1011,13 @@ LBL_EXIT:
 
             'Receive contact message
             If WaitAndRcvtLoop(_FT_Handle, MAX_TMOUT, MAX_RETRY, SLEEP_INTVAL, _
-                                False, BytesRead, rBytes, rBuff, 6, False) = False Then
+                                False, nRetry, bRetry, rBuff, 6, False) = False Then
                 Exit Do
             End If
 
             D2XX_Unit_NET.Sleep(SLEEP_INTVAL)
 
-            If rBytes = True Then
+            If bRetry = True Then
                 Continue Do
             End If
 
@@ -1030,7 +1030,7 @@ LBL_EXIT:
 
             'Send 2nd Command
             D2XX_Unit_NET.Sleep(SLEEP_INTVAL)
-            BytesRead = 0
+            nRetry = 0
             ' Unlike the other two-step setters, this one waits an extra SLEEP_INTVAL before the
             ' second message. The inner loop repeats only MsgSetAlarm2.
             Do
@@ -1046,13 +1046,13 @@ LBL_EXIT:
 
                 'Receive contact message
                 If WaitAndRcvtLoop(_FT_Handle, MAX_TMOUT, MAX_RETRY, SLEEP_INTVAL, _
-                                    False, BytesRead, rBytes, rBuff, 6, False) = False Then
+                                    False, nRetry, bRetry, rBuff, 6, False) = False Then
                     Exit Do
                 End If
 
                 D2XX_Unit_NET.Sleep(SLEEP_INTVAL)
 
-                If rBytes = True Then
+                If bRetry = True Then
                     Continue Do
                 End If
 
@@ -1080,10 +1080,10 @@ LBL_EXIT:
     ''' entry per 22-character record.
     ''' </summary>
     Friend Function GetMeasData(ByRef MeasData() As clsABPM.tMeasData, Optional ByRef sErr As String = "") As Boolean
-        Dim rBytes As Boolean       'Is Recieve more bytes?
+        Dim bRetry As Boolean       'Send again?
         Dim rBuff() As Byte = Nothing   'Recieve buffer
         Dim BytesWritten As Integer 'Writed Bytes
-        Dim BytesRead As Integer    'Read Bytes
+        Dim nRetry As Integer       'Retries used
         Dim ftStatus As Integer     'Mehtod result
 
         Dim bRet As Boolean = False
@@ -1115,13 +1115,13 @@ LBL_EXIT:
 
             'Receive contact message
             If WaitAndRcvtLoop(_FT_Handle, MAX_TMOUT2, MAX_RETRY, SLEEP_INTVAL, _
-                                True, BytesRead, rBytes, rBuff, 6, False) = False Then
+                                True, nRetry, bRetry, rBuff, 6, False) = False Then
                 Exit Do
             End If
 
             D2XX_Unit_NET.Sleep(SLEEP_INTVAL)
 
-            If rBytes = True Then
+            If bRetry = True Then
                 Continue Do
             End If
 
@@ -1224,10 +1224,10 @@ LBL_EXIT:
     ''' at bytes 0 and 5.
     ''' </summary>
     Friend Function EraseData(Optional ByRef sErr As String = "") As Boolean
-        Dim rBytes As Boolean       'Is Recieve more bytes?
+        Dim bRetry As Boolean       'Send again?
         Dim rBuff() As Byte = Nothing   'Recieve buffer
         Dim BytesWritten As Integer 'Writed Bytes
-        Dim BytesRead As Integer    'Read Bytes
+        Dim nRetry As Integer       'Retries used
         Dim ftStatus As Integer     'Mehtod result
 
         Dim bRet As Boolean = False
@@ -1255,13 +1255,13 @@ LBL_EXIT:
 
             'Receive contact message
             If WaitAndRcvtLoop(_FT_Handle, MAX_TMOUT, MAX_RETRY, SLEEP_INTVAL, _
-                                False, BytesRead, rBytes, rBuff, 6, False) = False Then
+                                False, nRetry, bRetry, rBuff, 6, False) = False Then
                 Exit Do
             End If
 
             D2XX_Unit_NET.Sleep(SLEEP_INTVAL)
 
-            If rBytes = True Then
+            If bRetry = True Then
                 Continue Do
             End If
 

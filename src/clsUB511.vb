@@ -386,9 +386,9 @@ Public Class clsUB511
                 ' sLang and sArea pick both the culture and the string layout below. The
                 ' CultureInfo constructor runs outside the Try, so an unknown culture name is not
                 ' caught here.
-                Dim sLCID As String = sLang & IIf(sArea <> "", "-" & sArea, "")
+                Dim sCulture As String = sLang & IIf(sArea <> "", "-" & sArea, "")
 
-                Dim oCI As CultureInfo = New CultureInfo(sLCID, True)
+                Dim oCI As CultureInfo = New CultureInfo(sCulture, True)
 
                 Try
                     ' The separators and field order built here must match the format string given
