@@ -216,8 +216,6 @@ Public Class clsABPM
 #Region "FutureWork:Judges BP Device"
 
     Private Function CheckConnectUSB(ByRef _FT_Handle As Integer, ByRef nRetryCnt As Integer) As Boolean
-        Static nDups As Integer
-        Dim bCheckSts As Boolean
         Dim FT_Status As Integer
         Dim Dev_Num As Integer
         Dim FT_Type As Integer
@@ -277,7 +275,6 @@ Public Class clsABPM
             ' Once a model has been judged, no more probing happens until the device count drops
             ' to zero. A second adapter plugged in during this time is not examined.
             If bConnected Then
-                bCheckSts = True
                 Return True
             End If
 
@@ -290,7 +287,6 @@ Public Class clsABPM
 
             For FT_ID = 1 To Dev_Num
                 FT_Status = FT_OpenByIndex(FT_ID - 1, _FT_Handle)
-                nDups += 1
                 If FT_Status = FT_OK Then
                     ' These buffers are sized in advance because FT_GetDeviceInfo writes into
                     ' them.
@@ -1152,11 +1148,11 @@ Public Class clsABPM
                                 ' The year is an offset from 1900 in two hex digits. For example,
                                 ' "7C" = 124 gives 2024. Month, day, hour and minute are hex too:
                                 ' "0C" = 12.
-                                sYY = CStr(Format((CInt("&H" & Chr(Rxbuf(15)).ToString & Chr(Rxbuf(16)).ToString) + 1900), "0000"))
-                                sMM = CStr(Format((CInt("&H" & Chr(Rxbuf(17)).ToString & Chr(Rxbuf(18)).ToString)), "00"))
-                                sDD = CStr(Format(CInt("&H" & Chr(Rxbuf(19)).ToString & Chr(Rxbuf(20)).ToString), "00"))
-                                sHH = CStr(Format(CInt("&H" & Chr(Rxbuf(21)).ToString & Chr(Rxbuf(22)).ToString), "00"))
-                                sNN = CStr(Format(CInt("&H" & Chr(Rxbuf(23)).ToString & Chr(Rxbuf(24)).ToString), "00"))
+                                sYY = Format(CInt("&H" & Chr(Rxbuf(15)).ToString & Chr(Rxbuf(16)).ToString) + 1900, "0000")
+                                sMM = Format(CInt("&H" & Chr(Rxbuf(17)).ToString & Chr(Rxbuf(18)).ToString), "00")
+                                sDD = Format(CInt("&H" & Chr(Rxbuf(19)).ToString & Chr(Rxbuf(20)).ToString), "00")
+                                sHH = Format(CInt("&H" & Chr(Rxbuf(21)).ToString & Chr(Rxbuf(22)).ToString), "00")
+                                sNN = Format(CInt("&H" & Chr(Rxbuf(23)).ToString & Chr(Rxbuf(24)).ToString), "00")
 
                                 ' The text is built in the order each culture expects and parsed
                                 ' back with the matching pattern, so each field keeps its value

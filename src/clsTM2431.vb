@@ -112,14 +112,6 @@ Public Class clsTM2431
     ''' through unchanged and always returns True.
     ''' </summary>
     Friend Function OpenPort(Optional ByRef sErr As String = "") As Boolean
-        Dim nBytesWrote As Integer = 0
-        Dim RcvData() As Byte = Nothing
-        Dim nRcvByte As Integer = Nothing
-        Dim nRet As Integer
-        Dim bChkTime As Boolean = False
-        Dim nTimeOut As Integer = 0
-        Dim nRetryCount As Integer = Nothing
-
         '********************************************************************************
         'RaiseEvent
         '********************************************************************************
@@ -131,14 +123,6 @@ Public Class clsTM2431
     ''' No device I/O happens here. It raises CloseStatus with True and always returns True.
     ''' </summary>
     Friend Function ClosePort(Optional ByRef sErr As String = "") As Boolean
-        Dim nBytesWrote As Integer = 0
-        Dim RcvData() As Byte = Nothing
-        Dim nRcvByte As Integer = Nothing
-        Dim nRet As Integer
-        Dim bChkTime As Boolean = False
-        Dim nTimeOut As Integer = 0
-        Dim nRetryCount As Integer = Nothing
-
         ClosePort = False
         '********************************************************************************
         'RaiseEvent
