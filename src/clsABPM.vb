@@ -213,7 +213,7 @@ Public Class clsABPM
 
 #End Region
 
-#Region "FutureWork:Judges BP Device"
+#Region "Judges BP Device"
 
     Private Function CheckConnectUSB(ByRef _FT_Handle As Integer, ByRef nRetryCnt As Integer) As Boolean
         Dim FT_Status As Integer
@@ -457,7 +457,7 @@ Public Class clsABPM
 
 #End Region
 
-#Region "FutureWork:Initialize Device"
+#Region "Initialize Device"
     Private Function InitDevice(ByRef sErr As String) As Boolean
         Dim bRet As Boolean
 
@@ -525,7 +525,7 @@ Public Class clsABPM
     End Function
 #End Region
 
-#Region "FutureWork:Check BP Device"
+#Region "Check BP Device"
 
     Private Function JudgesABPM(ByRef sConnected As String, _
                                 ByRef TimeSet As clsABPM.tTimeSet, _
