@@ -1171,11 +1171,9 @@ Public Class clsABPM
                                                 Case Else
                                                     dtMachTime = DateTime.ParseExact(sDD & "-" & sMM & "-" & sYY & " " & sHH & ":" & sNN & ":00", "dd-MM-yyyy HH:mm:00", culMach, System.Globalization.DateTimeStyles.NoCurrentDateDefault)
                                             End Select
-                                        Case "fr", "es"
-                                            dtMachTime = DateTime.ParseExact(sDD & "-" & sMM & "-" & sYY & " " & sHH & ":" & sNN & ":00", "dd-MM-yyyy HH:mm:00", culMach, System.Globalization.DateTimeStyles.NoCurrentDateDefault)
                                         Case "zh"
                                             dtMachTime = DateTime.ParseExact(sYY & "/" & sMM & "/" & sDD & " " & sHH & ":" & sNN & ":00", "yyyy/MM/dd HH:mm:00", culMach, System.Globalization.DateTimeStyles.NoCurrentDateDefault)
-                                        ' "ru", and any language not listed, is parsed day first.
+                                        ' "fr", "es", "ru" and any language not listed are parsed day first.
                                         Case Else
                                             dtMachTime = DateTime.ParseExact(sDD & "-" & sMM & "-" & sYY & " " & sHH & ":" & sNN & ":00", "dd-MM-yyyy HH:mm:00", culMach, System.Globalization.DateTimeStyles.NoCurrentDateDefault)
                                     End Select

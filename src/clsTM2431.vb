@@ -258,10 +258,9 @@ Public Class clsTM2431
                                 Case Else
                                     dtMachTime = System.DateTime.ParseExact(sDay & "-" & sMonth & "-" & sYear & " " & sHour & ":" & sMin & ":00", "dd-MM-yyyy HH:mm:00", ci, DateTimeStyles.NoCurrentDateDefault)
                             End Select
-                        Case "fr", "es"
-                            dtMachTime = System.DateTime.ParseExact(sDay & "-" & sMonth & "-" & sYear & " " & sHour & ":" & sMin & ":00", "dd-MM-yyyy HH:mm:00", ci, DateTimeStyles.NoCurrentDateDefault)
                         Case "zh"
                             dtMachTime = System.DateTime.ParseExact(sYear & "-" & sMonth & "-" & sDay & " " & sHour & ":" & sMin & ":00", "yyyy-MM-dd HH:mm:00", ci, DateTimeStyles.NoCurrentDateDefault)
+                        ' "fr", "es", "ru" and any language not listed are parsed day first.
                         Case Else
                             dtMachTime = System.DateTime.ParseExact(sDay & "-" & sMonth & "-" & sYear & " " & sHour & ":" & sMin & ":00", "dd-MM-yyyy HH:mm:00", ci, DateTimeStyles.NoCurrentDateDefault)
                     End Select

@@ -457,16 +457,12 @@ LBL_EXIT:
                                         "dd-MM-yyyy HH:mm:00", stdFmt, Globalization.DateTimeStyles.NoCurrentDateDefault)
                             End Select
 
-                        Case "fr", "es"
-                            dtMachTime = Date.ParseExact(dd & "-" & mm & "-" & yyyy & " " &
-                                hh & ":" & nn & ":00",
-                                "dd-MM-yyyy HH:mm:00", stdFmt, Globalization.DateTimeStyles.NoCurrentDateDefault)
-
                         Case "zh"
                             dtMachTime = Date.ParseExact(yyyy & "-" & mm & "-" & dd & " " &
                                 hh & ":" & nn & ":00",
                                 "yyyy-MM-dd HH:mm:00", stdFmt, Globalization.DateTimeStyles.NoCurrentDateDefault)
 
+                        ' "fr", "es", "ru" and any language not listed are parsed day first.
                         Case Else
                             dtMachTime = Date.ParseExact(dd & "-" & mm & "-" & yyyy & " " &
                                 hh & ":" & nn & ":00",

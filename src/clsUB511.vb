@@ -392,8 +392,8 @@ Public Class clsUB511
 
                 Try
                     ' The separators and field order built here must match the format string given
-                    ' to ParseExact in each case. Seconds are a literal ":00". "ru", and any
-                    ' language not listed, is parsed day first.
+                    ' to ParseExact in each case. Seconds are a literal ":00". "fr", "es", "ru"
+                    ' and any language not listed are parsed day first.
                     Select Case sLang
 
                         Case "ja"
@@ -429,16 +429,6 @@ Public Class clsUB511
                                                                     DateTimeStyles.NoCurrentDateDefault)
 
                             End Select
-
-                        Case "fr", "es"
-                            dtMachTime = DateTime.ParseExact(sDay & "-" & _
-                                                            sMonth & "-" & _
-                                                            sYear & " " & _
-                                                            sHour & ":" & _
-                                                            sMin & ":00", _
-                                                            "dd-MM-yyyy HH:mm:00", _
-                                                            oCI, _
-                                                            DateTimeStyles.NoCurrentDateDefault)
 
                         Case "zh"
                             dtMachTime = DateTime.ParseExact(sYear & "-" & _

@@ -466,8 +466,8 @@ ErrorHandler:
     Friend Function GetDefaultDate(ByVal sLang As String, ByVal sArea As String, _
                                    ByVal sFormat As System.Globalization.CultureInfo) As DateTime
 
-        ' Every branch gives 2001-01-01 00:00, parsed in the field order of that locale; "ru" and
-        ' any language not listed take it day first.
+        ' Every branch gives 2001-01-01 00:00, parsed in the field order of that locale; "fr", "es",
+        ' "ru" and any language not listed take it day first.
         Select Case sLang
             Case JA
                 ' "00" in the format is taken literally, so the seconds in the input must be "00".
@@ -482,9 +482,6 @@ ErrorHandler:
                         Return DateTime.ParseExact("01-01-2001 00:00:00", "dd-MM-yyyy HH:mm:00", _
                                             sFormat, Globalization.DateTimeStyles.NoCurrentDateDefault)
                 End Select
-            Case FR, ES
-                Return DateTime.ParseExact("01-01-2001 00:00:00", "dd-MM-yyyy HH:mm:00", _
-                                    sFormat, Globalization.DateTimeStyles.NoCurrentDateDefault)
             Case ZH
                 Return DateTime.ParseExact("2001-01-01 00:00:00", "yyyy-MM-dd HH:mm:00", _
                                     sFormat, Globalization.DateTimeStyles.NoCurrentDateDefault)
